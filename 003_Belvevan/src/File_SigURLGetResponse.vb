@@ -1,0 +1,27 @@
+Imports System.Text.Json
+
+
+''' <summary>
+''' Holds the file object returned for a signed link request. File stays Nothing when the reply
+''' has no "archivo" element.
+''' </summary>
+Public Class File_SigURLGetResponse
+    Inherits HttpResponseBase
+
+    Public File As BelvevanFileDTO
+
+
+    Sub New(Obj As HttpResponseGeneric)
+        MyBase.New(Obj)
+
+        If Obj.Obj_Respuesta_PN.EsNulo = False Then
+            Dim fl = Obj.Obj_Respuesta_PN.ReadProperty("archivo")
+            If fl.EsNulo = False Then
+                File = New BelvevanFileDTO(fl)
+                ' Disposal happens only on this path, after the file has been read.
+                Obj.Dispose()
+            End If
+        End If
+    End Sub
+
+End Class

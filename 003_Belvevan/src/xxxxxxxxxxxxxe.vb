@@ -1,0 +1,7 @@
+''' <summary>
+''' Friend limits this enum to its own assembly; Ascendiente is 0.
+''' </summary>
+Friend Enum xxxxxxxxxxxxxe
+    Ascendiente
+    Descendiente
+End Enum
