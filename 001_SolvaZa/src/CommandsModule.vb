@@ -154,7 +154,7 @@ Namespace SolvaZa
             Dim currentDefaultIndex = 0
             For i = 0 To licenses.Count - 1
                 Dim lic = licenses(i)
-                Dim displayText = lic.Serie + "  " + ConsoleUI.FgMuted + lic.Label + ConsoleUI.Reset
+                Dim displayText = lic.Serie + "  " + ConsoleUI.FgGray + lic.Label + ConsoleUI.Reset
                 Dim badge As String = Nothing
                 ' Series are compared without regard to case, matching the check in
                 ' ConfirmAndForget.
@@ -300,7 +300,7 @@ Namespace SolvaZa
 
                 Dim items As New List(Of ConsoleUI.MenuItem)()
                 For Each lic In licenses
-                    Dim displayText = lic.Serie + "  " + ConsoleUI.FgMuted + lic.Label + ConsoleUI.Reset
+                    Dim displayText = lic.Serie + "  " + ConsoleUI.FgGray + lic.Label + ConsoleUI.Reset
                     items.Add(New ConsoleUI.MenuItem(displayText, Nothing))
                 Next
 
@@ -352,15 +352,15 @@ Namespace SolvaZa
                 Dim sizeBytes = TotalSizeBytes(Paths.DesktopRoot)
                 ' Each subfolder of DesktopRoot is counted as one installed version.
                 Dim versions = Directory.EnumerateDirectories(Paths.DesktopRoot).Count()
-                lines.Add($"{ConsoleUI.FgBrandYellow}Programa {ConsoleUI.Reset}{ConsoleUI.FgMuted}{versions} versión(es) · {HumanBytes(sizeBytes)}{ConsoleUI.Reset}")
+                lines.Add($"{ConsoleUI.FgBrandYellow}Programa {ConsoleUI.Reset}{ConsoleUI.FgGray}{versions} versión(es) · {HumanBytes(sizeBytes)}{ConsoleUI.Reset}")
             End If
             If hasOrganization Then
                 Dim sizeBytes = TotalSizeBytes(Paths.OrganizationRoot)
                 Dim orgs = Directory.EnumerateDirectories(Paths.OrganizationRoot).Count()
-                lines.Add($"{ConsoleUI.FgBrandYellow}Datos    {ConsoleUI.Reset}{ConsoleUI.FgMuted}{orgs} licencia(s) · {HumanBytes(sizeBytes)}{ConsoleUI.Reset}")
+                lines.Add($"{ConsoleUI.FgBrandYellow}Datos    {ConsoleUI.Reset}{ConsoleUI.FgGray}{orgs} licencia(s) · {HumanBytes(sizeBytes)}{ConsoleUI.Reset}")
             End If
             If licenseCount > 0 Then
-                lines.Add($"{ConsoleUI.FgBrandYellow}Licencias{ConsoleUI.Reset} {ConsoleUI.FgMuted}{licenseCount} guardada(s){ConsoleUI.Reset}")
+                lines.Add($"{ConsoleUI.FgBrandYellow}Licencias{ConsoleUI.Reset} {ConsoleUI.FgGray}{licenseCount} guardada(s){ConsoleUI.Reset}")
             End If
 
             ' When nothing exists there is no box and no confirmation prompt.

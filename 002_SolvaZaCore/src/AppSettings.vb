@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text.Json
 Imports Serilog
 
-Namespace SolvaZa
 Public Class AppSettings
     Public Property UpdateUrl As String = "https://storage.example/bash/desktop/update"
     Public Property CdnBaseUrl As String = "https://cdn.example/versiones"
@@ -23,4 +22,3 @@ Public Class AppSettings
         End Try
     End Function
 End Class
-End Namespace
