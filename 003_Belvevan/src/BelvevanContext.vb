@@ -25,7 +25,7 @@ Public Class BelvevanContext
 
         Private ReadOnly _previousSession As IUserSession
 
-        Public ReadOnly Property UserId As Guid
+        Public ReadOnly Property UserId As Guid Implements IUserSession.UserId
         ''' <summary>
         ''' Only the user id, IP and user agent come from the caller. These values stay empty,
         ''' and IsLogged is always True.
@@ -35,7 +35,7 @@ Public Class BelvevanContext
         Public ReadOnly Property Nombre As String = String.Empty Implements IUserSession.Nombre
         Public ReadOnly Property IP As String Implements IUserSession.IP
         Public ReadOnly Property UserAgent As String Implements IUserSession.UserAgent
-        Public ReadOnly Property DinazorID As Guid = Guid.Empty Implements IUserSession.DinazorID
+        Public ReadOnly Property TorbetecID As Guid = Guid.Empty Implements IUserSession.TorbetecID
         Public ReadOnly Property IsLogged As Boolean = True
 
         ''' <summary>

@@ -7,7 +7,7 @@ Public MustInherit Class BelvevanDynamicDocumentBase
 	''' check.
 	''' </summary>
 	Public RequestParameters As DynamicDocumentGetRequestParameters
-	Public Response As DynamicDocumentsGetResponse
+	Public Response As DynamicDocumentResponse
 
 	''' <summary>
 	''' Every overload turns its value into a string before handing it on.
@@ -36,7 +36,7 @@ Public MustInherit Class BelvevanDynamicDocumentBase
 		RequestParameters.SetVariableValue(_Key, _Value)
 	End Sub
 
-	Public Async Function ExecuteAsync(BelvevanClient As BelvevanClientC) As Task(Of DynamicDocumentsGetResponse)
+	Public Async Function ExecuteAsync(BelvevanClient As BelvevanClientC) As Task(Of DynamicDocumentResponse)
 		' The result is also kept in Response for later reads.
 		Response = Await BelvevanClient.DynamicDocuments_ExecuteAsync(RequestParameters)
 		Return Response

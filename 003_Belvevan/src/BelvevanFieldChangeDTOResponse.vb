@@ -1,9 +1,9 @@
 Public Class BelvevanFieldChangeDTOResponse
     Inherits HttpResponseBase
     Public History As List(Of BelvevanFieldChangeDTO) = New List(Of BelvevanFieldChangeDTO)()
-    Shared Function FromJson(json As String) As DashboardResponse
+    Shared Function FromJson(json As String) As BelvevanFieldChangeDTOResponse
         Dim httpResponse As New HttpResponseGeneric("historial", json, Net.HttpStatusCode.OK, 0)
-        Return New DashboardResponse(httpResponse)
+        Return New BelvevanFieldChangeDTOResponse(httpResponse)
     End Function
     ''' <summary>
     ''' The payload is an array with one entry per field change. A Nothing reply, a null payload or

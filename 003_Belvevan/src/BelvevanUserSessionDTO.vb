@@ -33,7 +33,7 @@ Public Class BelvevanUserSessionDTO
         End Get
     End Property
 
-    Private ReadOnly Property IUserId As Guid
+    Private ReadOnly Property IUserId As Guid Implements IUserSession.UserId
         Get
             Return If(User IsNot Nothing, User.Item1, Guid.Empty)
         End Get

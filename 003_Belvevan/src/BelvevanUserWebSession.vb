@@ -341,7 +341,7 @@ Public Class BelvevanUserWebSession
         End Get
     End Property
 
-    Private ReadOnly Property UserId1 As Guid
+    Private ReadOnly Property UserId1 As Guid Implements IUserSession.UserId
         Get
             Return UserId
         End Get

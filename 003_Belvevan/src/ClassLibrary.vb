@@ -26,7 +26,8 @@ Public Interface IUserSession
     ReadOnly Property IP As String
     ReadOnly Property UserAgent As String
 
-    ReadOnly Property DinazorID As Guid
+    ReadOnly Property TorbetecID As Guid
+    ReadOnly Property UserId As Guid
 End Interface
 
 
@@ -65,6 +66,16 @@ End Interface
 Public Interface IDataFechaIA
     ReadOnly Property ID As Guid
     ReadOnly Property FechaIA As Date
+End Interface
+
+''' <summary>
+''' What a list or a picker shows of an item: its id, its text and its preview image.
+''' </summary>
+Public Interface IDataBasicInformation
+    ReadOnly Property ID As String
+    ReadOnly Property Title As String
+    ReadOnly Property PreviewIMG As String
+    ReadOnly Property PreviewIMGRound As Boolean
 End Interface
 
 Public Interface IBelvevanRow

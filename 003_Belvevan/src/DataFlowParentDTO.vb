@@ -73,8 +73,8 @@ Public Class DataFlowParentDTO
         If sectionJson.IsNotNull Then
             Me.Section = New BelvevanSectionDTO(sectionJson)
         End If
-        Me.OriginID = String.Intern(JObject.ReadSTR("modoauto", ""))
-        Me.OriginName = String.Intern(JObject.ReadSTR("modoauto", ""))
+        Me.OriginID = String.Intern(JObject.ReadSTR("origenid", ""))
+        Me.OriginName = String.Intern(JObject.ReadSTR("origennombre", ""))
 
     End Sub
 End Class

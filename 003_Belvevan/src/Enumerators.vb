@@ -92,6 +92,24 @@ Public Enum FieldFormatE
     <Description("Especial")> [virtual] = 11
 End Enum
 
+''' <summary>
+''' The role a field plays on top of its format, as the API sends it ("rol", "rolcampo", "iconorol").
+''' 0 is a field with no role; 21 marks times shown with seconds and 140 multiline text edited as
+''' HTML, as the field definitions carry them. The unit roles pick the readable form of a number.
+''' </summary>
+Public Enum RoleFieldE
+    Ninguno = 0
+    Horas = 1
+    Minutos = 2
+    Segundos = 3
+    Milisegundos = 4
+    Byesx = 5
+    Megabytesx = 6
+    Gigabytex = 7
+    ConSegundos = 21
+    HTML_Editor = 140
+End Enum
+
 #End Region
 
 

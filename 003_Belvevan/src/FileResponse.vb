@@ -34,13 +34,13 @@ End Class
 Friend Class FileSignURLPutResponse
     Inherits HttpResponseBase
     Friend StorageUpload As New StorageUploadC()
-    Private Shared DicExtraer As Dictionary(Of DTO.ImageSizeE, String) = New Dictionary(Of DTO.ImageSizeE, String) From {
-        {DTO.ImageSizeE.Original, "s" & INT(DTO.ImageSizeE.Original).STR},
-        {DTO.ImageSizeE.H100px, "s" & INT(DTO.ImageSizeE.H100px).STR},
-        {DTO.ImageSizeE.H300px, "s" & INT(DTO.ImageSizeE.H300px).STR},
-        {DTO.ImageSizeE.H32px, "s" & INT(DTO.ImageSizeE.H32px).STR},
-        {DTO.ImageSizeE.H1080px, "s" & INT(DTO.ImageSizeE.H1080px).STR},
-        {DTO.ImageSizeE.H720px, "s" & INT(DTO.ImageSizeE.H720px).STR}}
+    Private Shared DicExtraer As Dictionary(Of ImageSizeE, String) = New Dictionary(Of ImageSizeE, String) From {
+        {ImageSizeE.Original, "s" & INT(ImageSizeE.Original).STR},
+        {ImageSizeE.H100px, "s" & INT(ImageSizeE.H100px).STR},
+        {ImageSizeE.H300px, "s" & INT(ImageSizeE.H300px).STR},
+        {ImageSizeE.H32px, "s" & INT(ImageSizeE.H32px).STR},
+        {ImageSizeE.H1080px, "s" & INT(ImageSizeE.H1080px).STR},
+        {ImageSizeE.H720px, "s" & INT(ImageSizeE.H720px).STR}}
     Public Sub New(Obj As HttpResponseGeneric, _fileName As String)
         MyBase.New(Obj)
         If Obj.Obj_Respuesta_PN.EsNulo = False Then

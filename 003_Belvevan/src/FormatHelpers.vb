@@ -33,6 +33,7 @@ Public Module FormatHelpers
 
 #Region "Helpers por rol (UI)"
     'Este helper decide como mostrar un valor numerico en la interfaz segun el tipo de rol del campo.
+    <Runtime.CompilerServices.Extension>
     Public Function FormatByRolePn(format As FieldFormatE, role As RoleFieldE, value As String) As String
         ' Only BOOL is translated, and only the text "1" becomes "Sí". Any other text, including
         ' empty or "true", becomes "No". The role is not consulted here.

@@ -31,7 +31,7 @@ Public Module Municipios
         Dim result As New List(Of MunicipioData)()
         Dim asm = GetType(MunicipioData).Assembly
         Dim resources = asm.GetManifestResourceNames()
-        Dim resource As String = resources.FirstOrDefault(Function(n) n.EndsWith("municipios_ine.csv", StringComparison.OrdinalIgnoreCase))
+        Dim resource As String = resources.FirstOrDefault(Function(n) n.EndsWith(".municipios_ine.csv", StringComparison.OrdinalIgnoreCase))
         ' With no embedded file the catalogue is empty, and every search returns Nothing or an
         ' empty list.
         If resource Is Nothing Then Return result

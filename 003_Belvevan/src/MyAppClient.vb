@@ -47,7 +47,7 @@ Public Class MyAppClient
         ' These four headers are sent with every call, so a user or tenant change needs a new
         ' client.
         headers.Add("Authorization", "Bearer " & belvevanExternalAppSettings.AppToken)
-        headers.Add("dup-myappid", belvevanExternalAppSettings.AppId)
+        headers.Add("dup-myappid", belvevanExternalAppSettings.AppId.STR)
         headers.Add("dup-lic", kwCon)
         headers.Add("dup-user", userEmail)
 
@@ -70,7 +70,7 @@ Public Class MyAppClient
     End Property
 
 
-    Public ReadOnly Property UserId As Guid
+    Public ReadOnly Property UserId As Guid Implements IUserSession.UserId
         Get
             Return Guid.Empty
         End Get

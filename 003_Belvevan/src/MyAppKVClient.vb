@@ -39,7 +39,7 @@ Public Class MyAppKVClient
 
         defaultHeaders = New Dictionary(Of String, String) From {
             {"Authorization", "Bearer " & belvevanExternalAppSettings.AppToken},
-            {"dup-myappid", belvevanExternalAppSettings.AppId}
+            {"dup-myappid", belvevanExternalAppSettings.AppId.STR}
         }
     End Sub
 

@@ -220,6 +220,7 @@ Public Module TimeZoneHelper
         End Try
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function ToLocalTime_PN(elstr As Date?, timeZoneId As String) As Date?
         ' A missing date stays missing.
         If Not elstr.HasValue Then Return Nothing
