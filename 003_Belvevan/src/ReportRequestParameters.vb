@@ -116,7 +116,7 @@ Public Class ReportRequestParameters
         If cfg.Sorts IsNot Nothing AndAlso cfg.Sorts.Any() Then
             Order = New Dictionary(Of String, Boolean)
             For Each s In cfg.Sorts
-                AddOrder(s.Property, s.ModoDeOrdenado = OrderModeE.Descendiente)
+                AddOrder(s.Property, s.ModoDeOrdenado.GetValueOrDefault() = OrderModeE.Descendiente)
             Next
         End If
         If cfg.Filters IsNot Nothing Then
