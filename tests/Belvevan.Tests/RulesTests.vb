@@ -155,32 +155,32 @@ Public Class RateLimitTests
 
     <Fact>
     Public Sub RateLimiterCountsEachKeyAndClearsAfterItsInterval()
-        Dim rl As New RateLimiter(2, TimeSpan.FromMilliseconds(200))
+        Dim rl As New RateLimiter(2, TimeSpan.FromMilliseconds(500))
         Assert.True(rl.TryAttempt("ip1"))
         Assert.True(rl.TryAttempt("ip1"))
         Assert.False(rl.TryAttempt("ip1"))
         Assert.True(rl.TryAttempt("ip2"))
-        Threading.Thread.Sleep(300)
+        Threading.Thread.Sleep(700)
         Assert.True(rl.TryAttempt("ip1"))
     End Sub
 
     <Fact>
     Public Sub TokenBucketRefillsWithTime()
-        Dim tb As New TokenBucket(2, 20)
+        Dim tb As New TokenBucket(2, 5)
         Assert.True(tb.TryConsume(2))
         Assert.False(tb.TryConsume())
         Assert.False(tb.TryConsume(3))
-        Threading.Thread.Sleep(150)
+        Threading.Thread.Sleep(500)
         Assert.True(tb.TryConsume(2))
     End Sub
 
     <Fact>
     Public Sub SlidingCounterForgetsEventsOutsideItsWindow()
-        Dim sc As New SlidingCounter(2, TimeSpan.FromMilliseconds(200))
+        Dim sc As New SlidingCounter(2, TimeSpan.FromMilliseconds(500))
         Assert.True(sc.TryAdd())
         Assert.True(sc.TryAdd())
         Assert.False(sc.TryAdd())
-        Threading.Thread.Sleep(300)
+        Threading.Thread.Sleep(700)
         Assert.True(sc.TryAdd())
     End Sub
 

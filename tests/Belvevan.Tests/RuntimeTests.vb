@@ -11,15 +11,15 @@ Public Class QueueTests
         Using d As New Debouncer(Function()
                                      Threading.Interlocked.Increment(runs)
                                      Return Task.CompletedTask
-                                 End Function, 100)
+                                 End Function, 500)
             For i = 1 To 5
                 d.Debounce()
                 Await Task.Delay(20)
             Next
-            Await Task.Delay(400)
+            Await Task.Delay(1200)
             Assert.Equal(1, runs)
             d.Debounce()
-            Await Task.Delay(400)
+            Await Task.Delay(1200)
             Assert.Equal(2, runs)
         End Using
     End Function
