@@ -6,8 +6,25 @@ cd "$(dirname "$0")"
 
 dotnet build BackEnd.slnx -nologo -v quiet -clp:ErrorsOnly || exit 1
 
+# The stand-in server (stubs/Server) on free ports; it writes the proxy variables to $stubs/env,
+# which only `dotnet test` gets. It is stopped on the way out, whatever the way.
+stubs=$(mktemp -d)
+dotnet stubs/Server/bin/Debug/net10.0/Stubs.Server.dll --state "$stubs" >"$stubs/server.log" 2>&1 &
+stubs_pid=$!
+trap 'kill "$stubs_pid" 2>/dev/null; wait "$stubs_pid" 2>/dev/null; rm -rf "$stubs"' EXIT
+trap 'exit 130' INT TERM
+for _ in $(seq 150); do
+    [ -s "$stubs/env" ] || ! kill -0 "$stubs_pid" 2>/dev/null && break
+    sleep 0.2
+done
+if [ ! -s "$stubs/env" ]; then
+    cat "$stubs/server.log"
+    echo "The stand-in server did not start."
+    exit 1
+fi
+
 log=$(mktemp)
-dotnet test BackEnd.slnx --no-build -nologo 2>&1 | tee "$log"
+(set -a; . "$stubs/env"; exec dotnet test BackEnd.slnx --no-build -nologo) 2>&1 | tee "$log"
 status=${PIPESTATUS[0]}
 passed=$(grep -oE 'Passed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE 'Failed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')

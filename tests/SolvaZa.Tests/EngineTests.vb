@@ -54,6 +54,54 @@ Public Class EngineTests
         Assert.Equal(1.5.ToString("0.0") & " GB", Mantenimiento.BytesLegibles(1610612736))
     End Sub
 
+    <Fact>
+    Public Sub DescargarVersion_Complete_LeavesTheFilesAndTheMarker()
+        Dim r = Descargar(Nothing, Threading.CancellationToken.None)
+        Assert.Equal(EstadoDescarga.Completa, r.Estado)
+        Assert.Equal(3, r.Total)
+        Dim dir = Paths.VersionDirectory(StandIn.Version)
+        Assert.True(File.Exists(Path.Combine(dir, "Belvevan.exe.config")))
+        Assert.True(File.Exists(Path.Combine(dir, ".completa")))
+    End Sub
+
+    <Fact>
+    Public Sub DescargarVersion_AFileThatCannotBeWritten_IsIncompleteWithoutMarker()
+        '--- Where Belvevan.Datos.dll is first written stands a folder: every try of that file fails.
+        Dim dir = Paths.VersionDirectory(StandIn.Version)
+        Directory.CreateDirectory(Path.Combine(dir, $"Belvevan.Datos.dll.{Environment.ProcessId}.tmp"))
+        Dim r = Descargar(Nothing, Threading.CancellationToken.None)
+        Assert.Equal(EstadoDescarga.Incompleta, r.Estado)
+        Assert.Equal(1, r.Fallidos)
+        Assert.True(File.Exists(Path.Combine(dir, "Belvevan.exe")))
+        Assert.False(File.Exists(Path.Combine(dir, ".completa")))
+    End Sub
+
+    <Fact>
+    Public Sub DescargarVersion_CancelledAfterTheFirstFile_IsCancelledWithoutMarker()
+        Using cts As New Threading.CancellationTokenSource()
+            Dim r = Descargar(New CancelaAlAvisar(cts), cts.Token)
+            Assert.Equal(EstadoDescarga.Cancelada, r.Estado)
+        End Using
+        Assert.Single(Directory.GetFiles(Paths.VersionDirectory(StandIn.Version)))
+    End Sub
+
+    Private Shared Function Descargar(progreso As IProgress(Of ProgresoDescarga), ct As Threading.CancellationToken) As ResultadoDescarga
+        StandIn.Requerido()
+        Return Engine.DescargarVersionAsync(StandIn.Version, New AppSettings(), progreso, ct).GetAwaiter().GetResult()
+    End Function
+
+    ''' <summary>Cancels the download at the first progress report, before the next file.</summary>
+    Private Class CancelaAlAvisar
+        Implements IProgress(Of ProgresoDescarga)
+        Private ReadOnly _cts As Threading.CancellationTokenSource
+        Public Sub New(cts As Threading.CancellationTokenSource)
+            _cts = cts
+        End Sub
+        Public Sub Report(value As ProgresoDescarga) Implements IProgress(Of ProgresoDescarga).Report
+            _cts.Cancel()
+        End Sub
+    End Class
+
     Private Shared Sub Instalar(version As String, completa As Boolean)
         Dim dir = Paths.VersionDirectory(version)
         Directory.CreateDirectory(dir)

@@ -75,12 +75,4 @@ Public Class LicenseServiceTests
         Assert.Null(LicenseService.Current())
         Assert.NotNull(LicenseService.Find("AB1"))
     End Sub
-
-    ''' <summary>Forgets the loaded state but not the files, as a new start of the launcher.</summary>
-    Private Shared Sub ReloadStore()
-        Dim t = GetType(LicenseService)
-        t.GetField("_loaded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
-        t.GetField("_currentSerie", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, "")
-        CType(t.GetField("_items", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IDictionary).Clear()
-    End Sub
 End Class

@@ -8,16 +8,24 @@ Imports System.Reflection
 ''' touches them, and gives each test an empty store: files and LicenseService's loaded state.
 ''' </summary>
 Public MustInherit Class TestHome
-    Protected Shared ReadOnly Home As String
+    Protected Friend Shared ReadOnly Home As String
 
     Shared Sub New()
         Home = Path.Combine(Path.GetTempPath(), "solvaza-tests-" & Guid.NewGuid().ToString("N"))
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "data"))
+        ' .NET takes a missing XDG folder as no folder at all, and Paths would then be relative.
+        Directory.CreateDirectory(Path.Combine(Home, "config"))
+        Directory.CreateDirectory(Path.Combine(Home, "data"))
     End Sub
 
     Protected Sub New()
         If Directory.Exists(Paths.AppDataRoot) Then Directory.Delete(Paths.AppDataRoot, True)
+        ReloadStore()
+    End Sub
+
+    ''' <summary>Forgets the loaded state but not the files, as a new start of the launcher.</summary>
+    Protected Shared Sub ReloadStore()
         Dim t = GetType(LicenseService)
         Dim flags = BindingFlags.NonPublic Or BindingFlags.Static
         t.GetField("_loaded", flags).SetValue(Nothing, False)
