@@ -6,13 +6,7 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub Login_SavesTheAccountsLicenceWithTheAliasAndItsTcpValues()
-        Using dl As New Launcher("login")
-            dl.Esperar("Alias:").Teclear("Oficina" & vbCr)
-            dl.Esperar("Usuario:").Teclear(StandIn.Email & vbCr)
-            dl.Esperar("Clave:").Teclear(StandIn.Clave & vbCr)
-            dl.Esperar($"Licencia {StandIn.Serie} guardada")
-            dl.Terminar()
-        End Using
+        IniciarSesion(StandIn.Clave, $"Licencia {StandIn.Serie} guardada")
         Dim lic = LicenseService.Current()
         Assert.Equal(StandIn.Serie, lic.Serie)
         Assert.Equal("Oficina", lic.Alias)
@@ -22,15 +16,20 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub Login_WithAWrongPassword_IsReportedAndSavesNothing()
+        IniciarSesion("Otra-clave-1", "Usuario o clave incorrectos")
+        Assert.Empty(LicenseService.List())
+        Assert.False(File.Exists(Path.Combine(Paths.AppDataRoot, "licenses.json")))
+    End Sub
+
+    ''' <summary>`dl login` typing the alias Oficina, the stand-in account's email and this password; waits for the answer.</summary>
+    Private Shared Sub IniciarSesion(clave As String, respuesta As String)
         Using dl As New Launcher("login")
             dl.Esperar("Alias:").Teclear("Oficina" & vbCr)
             dl.Esperar("Usuario:").Teclear(StandIn.Email & vbCr)
-            dl.Esperar("Clave:").Teclear("Otra-clave-1" & vbCr)
-            dl.Esperar("Usuario o clave incorrectos")
+            dl.Esperar("Clave:").Teclear(clave & vbCr)
+            dl.Esperar(respuesta)
             dl.Terminar()
         End Using
-        Assert.Empty(LicenseService.List())
-        Assert.False(File.Exists(Path.Combine(Paths.AppDataRoot, "licenses.json")))
     End Sub
 
     <Fact>
@@ -64,8 +63,14 @@ Public Class LauncherTests
             dl.Terminar()
         End Using
         Dim organizacion = Paths.OrganizationDirectory(StandIn.Serie)
+        '--- Belvevan runs on its own after the launcher ends: give it time to write what it got.
+        Dim registro = Path.Combine(organizacion, "belvevan-arranque.txt")
+        For espera = 1 To 100
+            If File.Exists(registro) AndAlso File.ReadAllLines(registro).Length = 3 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
         Assert.Equal({"carpeta=" & organizacion, "BELVEVAN_TCP_DIR=tcp.prueba.example:9000", "BELVEVAN_TCP_PASS=clave-tcp"},
-                     File.ReadAllLines(Path.Combine(organizacion, "belvevan-arranque.txt")))
+                     File.ReadAllLines(registro))
     End Sub
 
     <Fact>
