@@ -37,6 +37,7 @@ var app = builder.Build();
 VersionService.Map(app, data);
 Cdn.Map(app, data);
 AuthService.Map(app, data);
+BelvevanApi.Map(app, data);
 await app.StartAsync();
 
 var http = new Uri(app.Services.GetRequiredService<IServer>().Features.Get<IServerAddressesFeature>()!.Addresses.First());
