@@ -124,8 +124,6 @@ Public Class HttpResponseGeneric
                     Obj_RespuestaOriginal_PN.Dispose()
                     Obj_RespuestaOriginal_PN = Nothing
                     Obj_Respuesta_PN = Nothing
-                    SuccessNotices = Nothing
-                    ErrorNotices = Nothing
                     Session = Nothing
                     If muygrande Then
                         GC.Collect()

@@ -25,8 +25,6 @@ Public Class SessionRegisterAccountResponse
                 TemporalaccountId = obj.Obj_Respuesta_PN.ReadSTR("cuentatemporalid", "")
             End If
         End If
-        ' From here the generic response is disposed; once a JSON body was parsed, SuccessNotices
-        ' and ErrorNotices read through this object return Nothing.
         If obj IsNot Nothing Then obj.Dispose()
     End Sub
 
