@@ -6,6 +6,29 @@ cd "$(dirname "$0")"
 
 dotnet build BackEnd.slnx -nologo -v quiet -clp:ErrorsOnly || exit 1
 
+# --- PostgreSQL 15 for the database tests (Belvevan.Tests' PGClientTests) ---
+# A throwaway cluster in a temporary folder, on a free port of 127.0.0.1 (run as the postgres user
+# when this script runs as root), with a test role and database; the tests read PG_TEST_*. It is
+# stopped and removed on exit (any EXIT trap set before this block still runs).
+pg_bin=/usr/lib/postgresql/15/bin
+pg_dir=$(mktemp -d)
+pg_as=()
+if [ "$(id -u)" = 0 ]; then chown postgres "$pg_dir"; pg_as=(runuser -u postgres --); fi
+pg_stop() { "${pg_as[@]}" "$pg_bin/pg_ctl" -D "$pg_dir/data" -m fast stop >/dev/null 2>&1; rm -rf "$pg_dir"; }
+eval "set -- $(trap -p EXIT)"
+trap "pg_stop; ${3:-}" EXIT
+export PG_TEST_HOST=127.0.0.1 PG_TEST_USER=belvevan_test PG_TEST_PASSWORD=belvevan_test PG_TEST_DB=belvevan_test
+export PG_TEST_PORT=$(python3 -c 'import socket; s=socket.socket(); s.bind(("127.0.0.1", 0)); print(s.getsockname()[1])')
+echo postgres > "$pg_dir/pw"
+"${pg_as[@]}" "$pg_bin/initdb" -D "$pg_dir/data" -U postgres --pwfile="$pg_dir/pw" --auth-local=trust \
+    --auth-host=scram-sha-256 >/dev/null || exit 1
+"${pg_as[@]}" "$pg_bin/pg_ctl" -D "$pg_dir/data" -l "$pg_dir/log" -w start \
+    -o "-p $PG_TEST_PORT -k $pg_dir -c listen_addresses=127.0.0.1 -c fsync=off" >/dev/null || exit 1
+"$pg_bin/psql" -h "$pg_dir" -p "$PG_TEST_PORT" -U postgres -q -v ON_ERROR_STOP=1 \
+    -c "CREATE ROLE $PG_TEST_USER LOGIN PASSWORD '$PG_TEST_PASSWORD'" \
+    -c "CREATE DATABASE $PG_TEST_DB OWNER $PG_TEST_USER" || exit 1
+# --- end PostgreSQL ---
+
 log=$(mktemp)
 dotnet test BackEnd.slnx --no-build -nologo 2>&1 | tee "$log"
 status=${PIPESTATUS[0]}
