@@ -127,7 +127,7 @@ Public Class PGClientTests
     <Fact>
     Public Sub ReadsInBatchesOnlyInAGivenOrder()
         Using db = WithTable("t_batch", "n int primary key")
-            Assert.Equal(2500, db.ExecuteNonQuery("INSERT INTO t_batch SELECT generate_series(1, 2500)"))
+            db.ExecuteNonQuery("INSERT INTO t_batch SELECT generate_series(1, 2500)")
 
             Dim batches = db.BatchReadDictionaries("batch", "SELECT count(*) FROM t_batch",
                                                    "SELECT n FROM t_batch ORDER BY n DESC", 1000).ToList()
@@ -141,13 +141,13 @@ Public Class PGClientTests
     End Sub
 
     <Fact>
-    Public Sub ExecuteNonQueryCountsTheRowsAffected()
+    Public Async Function ExecuteNonQueryCountsTheRowsAffected() As Task
         Using db = WithTable("t_exec", "n int, v int")
             Assert.Equal(5, db.ExecuteNonQuery("INSERT INTO t_exec SELECT g, 0 FROM generate_series(1, 5) g"))
-            Assert.Equal(3, db.ExecuteNonQuery("UPDATE t_exec SET v = 1 WHERE n > 2"))
+            Assert.Equal(3, Await db.ExecuteNonQueryAsync("UPDATE t_exec SET v = 1 WHERE n > 2"))
             Assert.Equal(0, db.ExecuteNonQuery("DELETE FROM t_exec WHERE n > 9"))
         End Using
-    End Sub
+    End Function
 
     <Fact>
     Public Sub InsertsRecordsAndIgnoresADuplicate()

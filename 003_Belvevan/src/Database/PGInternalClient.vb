@@ -7,10 +7,10 @@ Namespace Database
 ''' <para>Values come back as PostgreSQL's own text for each type ("t"/"f", "2024-01-31 10:00:00"…),
 ''' the same text on both read paths. SQL NULL comes back as Nothing on both paths, as PGClient's
 ''' inserts and updates write a Nothing value as NULL, so a row read and written back is unchanged.</para>
-''' <para>Retries: a transient failure (the server refuses, drops or breaks the connection, or is
-''' shutting down; Npgsql's own transient I/O errors and timeouts) is retried up to MaxRetries times,
-''' after RetryBaseDelayMs doubled on each retry and capped at RetryMaxDelayMs. SQL errors are thrown
-''' at once.</para>
+''' <para>Retries: a transient failure (the server cannot be reached, drops or breaks the connection,
+''' or is shutting down) is retried up to MaxRetries times, after RetryBaseDelayMs doubled on each
+''' retry and capped at RetryMaxDelayMs. SQL errors, and a statement that ran out of time (it would
+''' again), are thrown at once.</para>
 ''' </summary>
 Friend Class PGInternalClient
     Implements IDisposable
@@ -35,6 +35,7 @@ Friend Class PGInternalClient
             _dataSource?.Dispose()
             _connectionString = value
             Dim builder As New Npgsql.NpgsqlDataSourceBuilder(value)
+            ' Every command and COPY export of the data source takes this timeout.
             builder.ConnectionStringBuilder.CommandTimeout = _options.CommandTimeoutSeconds
             _dataSource = builder.Build()
         End Set
@@ -66,7 +67,6 @@ Friend Class PGInternalClient
                 Using conn = _dataSource.OpenConnection()
                     If copyText Then
                         Using text = conn.BeginTextExport(CopySql(sql))
-                            text.Timeout = _options.CommandTimeoutSeconds * 1000
                             Dim lines As New List(Of String)
                             Dim line = text.ReadLine()
                             While line IsNot Nothing
@@ -99,7 +99,6 @@ Friend Class PGInternalClient
                 Using conn = Await _dataSource.OpenConnectionAsync()
                     If copyText Then
                         Using text = Await conn.BeginTextExportAsync(CopySql(sql))
-                            text.Timeout = _options.CommandTimeoutSeconds * 1000
                             Dim lines As New List(Of String)
                             Dim line = Await text.ReadLineAsync()
                             While line IsNot Nothing
@@ -272,11 +271,12 @@ Friend Class PGInternalClient
         Loop
     End Function
 
-    ''' <summary>Class 08 (connection exception) and 57P (admin/crash shutdown, cannot connect now,
-    ''' idle session timeout) from the server; any other server error is the SQL's own.</summary>
+    ''' <summary>From the server, class 08 (connection exception) and 57P (admin/crash shutdown, cannot
+    ''' connect now, idle session timeout): any other server error is the SQL's own. Else Npgsql's own
+    ''' I/O and socket failures, but not a command timeout.</summary>
     Private Shared Function IsTransient(ex As Npgsql.NpgsqlException) As Boolean
         Dim serverError = TryCast(ex, Npgsql.PostgresException)
-        If serverError Is Nothing Then Return ex.IsTransient
+        If serverError Is Nothing Then Return ex.IsTransient AndAlso Not TypeOf ex.InnerException Is TimeoutException
         Return serverError.SqlState.StartsWith("08") OrElse serverError.SqlState.StartsWith("57P")
     End Function
 
