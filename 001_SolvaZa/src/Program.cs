@@ -38,8 +38,8 @@ internal static class Program
         // to the shell.
         switch (arranque.Desenlace)
         {
-            case DesenlaceArranque.Lanzado:
-            case DesenlaceArranque.Actualizado:
+            case DesenlaceArranque.Relanzado:
+            case DesenlaceArranque.Actualizando:
                 Log.Information("Arranque cede el relevo: {desenlace}.", arranque.Desenlace);
                 return;
 

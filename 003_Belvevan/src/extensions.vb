@@ -104,4 +104,25 @@ Public Module extensions
 
 #End Region
 
+#Region " Used by the launcher's screens "
+
+    ''' <summary>Nothing or no items.</summary>
+    <Extension>
+    Public Function IsEmpty(Of T)(items As IEnumerable(Of T)) As Boolean
+        Return items Is Nothing OrElse Not items.Any()
+    End Function
+
+    <Extension>
+    Public Function IsNotEmpty(Of T)(items As IEnumerable(Of T)) As Boolean
+        Return Not items.IsEmpty()
+    End Function
+
+    <Extension>
+    Public Function ContainsIgnoreCase(s As String, value As String) As Boolean
+        If s Is Nothing OrElse value Is Nothing Then Return False
+        Return s.IndexOf(value, StringComparison.OrdinalIgnoreCase) >= 0
+    End Function
+
+#End Region
+
 End Module

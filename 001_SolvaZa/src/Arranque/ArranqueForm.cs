@@ -145,9 +145,9 @@ public sealed class ArranqueForm : Form
         if (instalacion == EstadoInstalacion.Relanzado)
             return DesenlaceArranque.Relanzado;
 
-        // Running from a temporary location is treated as a failure to prepare, not as a reason to
-        // continue.
-        if (instalacion == EstadoInstalacion.SeguirDesdeTemporal)
+        // A launcher that could not be installed in its folder is treated as a failure to prepare,
+        // not as a reason to continue.
+        if (instalacion == EstadoInstalacion.NoSePudo)
         {
             MotivoRescate = "No se ha podido instalar el launcher en su carpeta de siempre.";
             return DesenlaceArranque.Rescate;

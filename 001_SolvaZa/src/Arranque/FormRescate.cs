@@ -148,7 +148,7 @@ public sealed class FormRescate : Form
 
         // Only a successful launch closes this window; a process that exits at once or fails to
         // start leaves it open so the user can try something else.
-        if (resultado.Estado == EstadoArranque.Lanzada)
+        if (resultado.Estado == EstadoArranque.Arrancado)
         {
             // Belvevan ya está abierto: basta con cerrar esta ventana.
             Close();
@@ -156,7 +156,7 @@ public sealed class FormRescate : Form
         }
 
         MessageBox.Show(this,
-            resultado.Estado == EstadoArranque.Cerrada
+            resultado.Estado == EstadoArranque.Petado
                 ? $"Belvevan se ha cerrado nada más arrancar (código {resultado.CodigoSalida})."
                 : "No se ha podido abrir Belvevan: " + resultado.Mensaje,
             "Belvevan", MessageBoxButtons.OK, MessageBoxIcon.Warning);

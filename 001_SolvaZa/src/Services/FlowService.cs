@@ -166,7 +166,7 @@ public class LauncherFlowService : IDisposable
         ConsultaVersion consulta = await Engine.ConsultarVersionAsync(license.Serie, _settings);
         switch (consulta.Estado)
         {
-            case EstadoVersion.Inemparable:
+            case EstadoVersion.NoReconocida:
                 // El servidor no reconoce la licencia: deja de ser la actual y
                 // se ofrece iniciar sesion o elegir otra.
                 LicenseService.ClearCurrent();
@@ -182,7 +182,7 @@ public class LauncherFlowService : IDisposable
                     new AccionAviso("Ver mis licencias", () => { Go(ScreenE.Licenses); return Task.CompletedTask; }));
                 return;
 
-            case EstadoVersion.Local:
+            case EstadoVersion.SinRed:
                 await SinRedAsync(license);
                 return;
         }
@@ -197,7 +197,7 @@ public class LauncherFlowService : IDisposable
 
         if (!descarga.Correcta)
         {
-            string de = descarga.Estado == EstadoDescarga.SinListado
+            string de = descarga.Estado == EstadoDescarga.SinLista
                 ? "No se ha podido saber qué archivos hacen falta."
                 : $"Faltan {descarga.Fallidos} de {descarga.Total} archivos.";
 
@@ -305,11 +305,11 @@ public class LauncherFlowService : IDisposable
         // On success the launcher returns to the license list instead of closing.
         switch (resultado.Estado)
         {
-            case EstadoArranque.Abierto:
+            case EstadoArranque.Arrancado:
                 Go(ScreenE.Licenses);
                 return;
 
-            case EstadoArranque.PrimerFallo:
+            case EstadoArranque.Petado:
                 // A first failure only sets the flag; the screen stays on launching so it can
                 // change its message and offer a retry.
                 HaPetado = true;
