@@ -39,6 +39,7 @@ partial class Program
             <meta charset="utf-8" />
             <title>Belvevan</title>
             <base href="/" />
+            <link rel="icon" href="icoa.svg" />
         </head>
         <body>
             <div id="app">Cargando...</div>
