@@ -20,34 +20,17 @@ builder.Services.AddScoped(_ => new LauncherFlowService(launcherArgs, () => Cons
 
 var app = builder.Build();
 
-// The desktop start's own page files (icoa.svg); the page below is its index.html with the
-// script of Blazor Server in place of the WebView's.
-string wwwroot = Path.Combine(app.Environment.ContentRootPath, "..", "..", "001_SolvaZa", "Desktop", "wwwroot");
-app.UseStaticFiles(new StaticFileOptions { FileProvider = new PhysicalFileProvider(Path.GetFullPath(wwwroot)) });
+// The desktop start's own page files (icoa.svg) and its host page, with the script of Blazor Server
+// (which starts Shell in #app) in place of the WebView's.
+string wwwroot = Path.GetFullPath(Path.Combine(app.Environment.ContentRootPath, "..", "..", "001_SolvaZa", "Desktop", "wwwroot"));
+string pagina = File.ReadAllText(Path.Combine(wwwroot, "index.html")).Replace(
+    """<script src="_framework/blazor.webview.js"></script>""",
+    """<script src="_framework/blazor.server.js" autostart="false"></script>"""
+    + """<script>Blazor.start().then(() => Blazor.rootComponents.add(document.getElementById('app'), 'shell', {}));</script>""");
+
+app.UseStaticFiles(new StaticFileOptions { FileProvider = new PhysicalFileProvider(wwwroot) });
 app.MapStaticAssets();
-app.MapGet("/", () => Results.Content(Pagina, "text/html; charset=utf-8"));
+app.MapGet("/", () => Results.Content(pagina, "text/html; charset=utf-8"));
 app.MapBlazorHub();
 
 app.Run();
-
-partial class Program
-{
-    const string Pagina = """
-        <!DOCTYPE html>
-        <html lang="es">
-        <head>
-            <meta charset="utf-8" />
-            <title>Belvevan</title>
-            <base href="/" />
-            <link rel="icon" href="icoa.svg" />
-        </head>
-        <body>
-            <div id="app">Cargando...</div>
-            <script src="_framework/blazor.server.js" autostart="false"></script>
-            <script>
-                Blazor.start().then(() => Blazor.rootComponents.add(document.getElementById('app'), 'shell', {}));
-            </script>
-        </body>
-        </html>
-        """;
-}
