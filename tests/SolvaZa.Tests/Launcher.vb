@@ -34,6 +34,8 @@ Public NotInheritable Class Launcher
     Public Sub New(ParamArray args() As String)
         StandIn.Requerido()
         Dim orden = String.Join(" ", {Path.Combine(AppContext.BaseDirectory, "SolvaZa")}.Concat(args).Select(Function(a) "'" & a & "'"))
+        '--- The terminal stays a second after the launcher ends, as a user's does, so what it started can settle.
+        orden &= "; sleep 1"
         Dim psi As New ProcessStartInfo("script") With {.RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = TestHome.Home}
         For Each a In {"-qfec", orden, "/dev/null"}
             psi.ArgumentList.Add(a)
