@@ -29,7 +29,7 @@ public class ShellTests : ScreensHome
         Assert.Equal((3, 100), (total, porCiento));
         Assert.True(File.Exists(Path.Combine(Paths.VersionDirectory("8.395"), "Belvevan.exe.config")));
         Assert.Contains("carpeta=" + Paths.OrganizationDirectory("BV1001"), Arranque("BV1001"));
-        Assert.Contains("la última que abriste", cut.Find(".lin").TextContent);
+        cut.WaitForAssertion(() => Assert.Contains("la última que abriste", cut.Find(".lin").TextContent));
     }
 
     [Fact]
@@ -47,7 +47,7 @@ public class ShellTests : ScreensHome
         Entrar(cut, "ana@oficina.example", "Oficina-2024");
         // The only licence is opened at once, and the window comes back to the list.
         cut.WaitForState(() => Vistas.Contains(ScreenE.Launching) && Flow.Screen == ScreenE.Licenses, Plazo(30));
-        Assert.Contains("BV1001", cut.Find(".lin").TextContent);
+        cut.WaitForAssertion(() => Assert.Contains("BV1001", cut.Find(".lin").TextContent));
         License lic = LicenseService.Current();
         Assert.Equal(("BV1001", "tcp.oficina.example:9100", "oficina-tcp-7Q2"), (lic.Serie, lic.TcpDir, lic.TcpPass));
         Assert.Contains("BELVEVAN_TCP_DIR=tcp.oficina.example:9100", Arranque("BV1001"));
