@@ -15,7 +15,7 @@ Public Class BelvevanUserWebSession
     Public Shared Instancias As New List(Of BelvevanUserWebSession)
 
     Public BelvevanClient As BelvevanClientC
-    Private HttpContext As Microsoft.AspNetCore.Http.HttpContextAccessor
+    Private HttpContext As Microsoft.AspNetCore.Http.IHttpContextAccessor
     Private CookieService As ICookie
 
     Public Function GetContext() As BelvevanUserWebSessionContext
@@ -397,7 +397,7 @@ Public Class BelvevanUserWebSession
     End Property
 
 
-    Public Sub New(belvevanClient As BelvevanClientC, cookie As ICookie, httpContext As HttpContextAccessor)
+    Public Sub New(belvevanClient As BelvevanClientC, cookie As ICookie, httpContext As IHttpContextAccessor)
         Me.BelvevanClient = belvevanClient
         Me.CookieService = cookie
         Me.HttpContext = httpContext
