@@ -10,6 +10,7 @@ using Belvevan.Models;
 using WebExample.Components;
 
 var builder = WebApplication.CreateBuilder(args);
+// blazor.web.js is read from the framework's package, as a build (not a publish) serves it.
 builder.WebHost.UseStaticWebAssets();
 var api = builder.Configuration.GetSection("Belvevan");
 
