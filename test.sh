@@ -11,7 +11,7 @@ dotnet build BackEnd.slnx -nologo -v quiet -clp:ErrorsOnly || exit 1
 stubs=$(mktemp -d)
 dotnet stubs/Server/bin/Debug/net10.0/Stubs.Server.dll --state "$stubs" >"$stubs/server.log" 2>&1 &
 stubs_pid=$!
-trap 'kill "$stubs_pid" 2>/dev/null; wait "$stubs_pid" 2>/dev/null; rm -rf "$stubs"' EXIT
+trap 'kill "$stubs_pid" ${moto_pid:-} 2>/dev/null; wait "$stubs_pid" ${moto_pid:-} 2>/dev/null; rm -rf "$stubs"' EXIT
 trap 'exit 130' INT TERM
 for _ in $(seq 150); do
     [ -s "$stubs/env" ] || ! kill -0 "$stubs_pid" 2>/dev/null && break
@@ -20,6 +20,21 @@ done
 if [ ! -s "$stubs/env" ]; then
     cat "$stubs/server.log"
     echo "The stand-in server did not start."
+    exit 1
+fi
+
+# S3: the moto server (stubs/moto.sh) on a free port, its address in $stubs/env as S3_ENDPOINT.
+bash stubs/moto.sh "$stubs" >"$stubs/moto.log" 2>&1 &
+moto_pid=$!
+for _ in $(seq 150); do
+    grep -q '^S3_ENDPOINT=' "$stubs/env" && curl -sf --cacert "$stubs/s3.pem" -o /dev/null \
+        "https://$(sed -n 's/^S3_ENDPOINT=//p' "$stubs/env")/" && break
+    kill -0 "$moto_pid" 2>/dev/null || break
+    sleep 0.2
+done
+if ! kill -0 "$moto_pid" 2>/dev/null; then
+    cat "$stubs/moto.log"
+    echo "The S3 stand-in (moto) did not start."
     exit 1
 fi
 

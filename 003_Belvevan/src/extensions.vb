@@ -848,11 +848,20 @@ Public Module extensions
         Return If(ctx.Connection.RemoteIpAddress?.ToString(), "")
     End Function
 
+    ''' <summary>
+    ''' Descomprime datos utilizando el formato GZip.
+    ''' </summary>
+    ''' <param name="data">Un array de bytes que representa los datos comprimidos.</param>
+    ''' <returns>Un array de bytes que representa los datos descomprimidos.</returns>
     <Extension>
     Public Function Gzip_Decompress(data As Byte()) As Byte()
-        Using input As New MemoryStream(data), gzip As New GZipStream(input, CompressionMode.Decompress), output As New MemoryStream()
-            gzip.CopyTo(output)
-            Return output.ToArray()
+        Using inputStream As New MemoryStream(data)
+            Using gzip As New Compression.GZipStream(inputStream, Compression.CompressionMode.Decompress)
+                Using decompressedStream As New MemoryStream()
+                    gzip.CopyTo(decompressedStream)
+                    Return decompressedStream.ToArray()
+                End Using
+            End Using
         End Using
     End Function
 

@@ -37,6 +37,11 @@ var app = builder.Build();
 VersionService.Map(app, data);
 Cdn.Map(app, data);
 AuthService.Map(app, data);
+Ntfy.Map(app, data);
+MyAppKV.Map(app, data);
+Turnstile.Map(app, data);
+Vault.Map(app, data);
+PublicIp.Map(app, data);
 await app.StartAsync();
 
 var http = new Uri(app.Services.GetRequiredService<IServer>().Features.Get<IServerAddressesFeature>()!.Addresses.First());

@@ -172,7 +172,7 @@ Public Class JalvitoS3ClientC
                 Prefix = uri.AbsolutePath.TrimStartWith("/").RemoveFirstSegments("/")
             End If
             Dim s3Config As New MinioClient()
-            s3Config.WithEndpoint(uri.Host.ToString)
+            s3Config.WithEndpoint(uri.Authority)
             ' A forced region always wins. Detection from the host name runs only when the forced
             ' region is empty.
             If forzarRegion <> "" Then
@@ -430,9 +430,8 @@ Public Class JalvitoS3ClientC
         Dim listObjectsArgs As New ListObjectsArgs()
         listObjectsArgs.WithBucket(BucketName)
         ' This matches every key that starts with the given text, so "a" also matches "ab.txt". It
-        ' stops at the first entry returned. The text is passed as given, without
-        ' NormalizePathWithPrefix.
-        listObjectsArgs.WithPrefix(_RutaRelativas3)
+        ' stops at the first entry returned.
+        listObjectsArgs.WithPrefix(NormalizePathWithPrefix(_RutaRelativas3))
         listObjectsArgs.WithRecursive(False)
         Dim enumerator = MinioClient.ListObjectsEnumAsync(listObjectsArgs).GetAsyncEnumerator()
         While Await enumerator.MoveNextAsync()

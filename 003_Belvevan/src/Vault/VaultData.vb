@@ -566,22 +566,6 @@ Public Class VaultData
         End Using
     End Function
 
-    ''' <summary>
-    ''' Descomprime datos utilizando el formato GZip.
-    ''' </summary>
-    ''' <param name="data">Un array de bytes que representa los datos comprimidos.</param>
-    ''' <returns>Un array de bytes que representa los datos descomprimidos.</returns>
-    Private Function Gzip_Decompress(data As Byte()) As Byte()
-        Using inputStream As New MemoryStream(data)
-            Using gzip As New Compression.GZipStream(inputStream, Compression.CompressionMode.Decompress)
-                Using decompressedStream As New MemoryStream()
-                    gzip.CopyTo(decompressedStream)
-                    Return decompressedStream.ToArray()
-                End Using
-            End Using
-        End Using
-    End Function
-
     Private Async Function Gzip_Decompress_Async(data As Byte()) As Task(Of Byte())
         Using inputStream As New MemoryStream(data)
             Using gzip As New Compression.GZipStream(inputStream, Compression.CompressionMode.Decompress)
