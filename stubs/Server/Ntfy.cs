@@ -8,6 +8,8 @@
 // messages, one JSON object a line, oldest first. A topic must match ntfy's [-_A-Za-z0-9]{1,64}: any
 // other is refused with 400. Messages and files live as long as the server runs.
 using System.Collections.Concurrent;
+using System.Text.Encodings.Web;
+using System.Text.Json;
 using System.Text.Json.Nodes;
 using System.Text.RegularExpressions;
 
@@ -19,6 +21,7 @@ static class Ntfy
     static readonly Regex TopicName = new("^[-_A-Za-z0-9]{1,64}$");
     static readonly ConcurrentDictionary<string, List<JsonObject>> Topics = new();
     static readonly ConcurrentDictionary<string, (byte[] Bytes, string Type)> Files = new();
+    static readonly JsonSerializerOptions Written = new() { Encoder = JavaScriptEncoder.UnsafeRelaxedJsonEscaping };
 
     public static void Map(WebApplication app, string data)
     {
@@ -54,7 +57,7 @@ static class Ntfy
         app.MapGet("/{topic}/json", (string topic) =>
         {
             var messages = Topics.TryGetValue(topic, out var list) ? Snapshot(list) : [];
-            return Results.Text(string.Concat(messages.Select(m => m.ToJsonString() + "\n")), "application/x-ndjson");
+            return Results.Text(string.Concat(messages.Select(m => m.ToJsonString(Written) + "\n")), "application/x-ndjson");
         }).RequireHost(Host);
 
         app.MapGet("/file/{name}", (string name) =>
@@ -70,7 +73,7 @@ static class Ntfy
         message["topic"] = topic;
         var list = Topics.GetOrAdd(topic, _ => []);
         lock (list) list.Add(message);
-        return Results.Text(message.ToJsonString(), "application/json");
+        return Results.Text(message.ToJsonString(Written), "application/json");
     }
 
     static JsonObject[] Snapshot(List<JsonObject> list)
