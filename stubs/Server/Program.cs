@@ -37,6 +37,7 @@ var app = builder.Build();
 VersionService.Map(app, data);
 Cdn.Map(app, data);
 AuthService.Map(app, data);
+BelvevanApi.Map(app, data);
 Ntfy.Map(app, data);
 MyAppKV.Map(app, data);
 Turnstile.Map(app, data);
