@@ -136,7 +136,10 @@ Public Class CryptoTests
         Dim b = Crypt.Encrypt("hola mundo ñ", "clave")
         Assert.NotEqual(a, b)
         Assert.Equal("hola mundo ñ", Crypt.Decrypt(a, "clave"))
-        Assert.ThrowsAny(Of Exception)(Function() Crypt.Decrypt(a, "otra clave"))
+        '--- CBC has no integrity check: another key throws on the padding, or now and then yields other text.
+        Dim otra As String = Nothing
+        Try : otra = Crypt.Decrypt(a, "otra clave") : Catch ex As Exception : End Try
+        Assert.NotEqual("hola mundo ñ", otra)
     End Sub
 
     <Fact>
