@@ -14,12 +14,17 @@ Public Module Logs
     Private ReadOnly LevelSwitch As New LoggingLevelSwitch(LogEventLevel.Information)
     Private ReadOnly Parser As New MessageTemplateParser()
 
-    ''' <summary>Writes the log to <paramref name="path"/> (relative to the program's folder), one file a day.</summary>
+    ''' <summary>
+    ''' Writes the log to <paramref name="path"/> (relative to the program's folder), one file a day;
+    ''' each line ends with the event's other properties (its "Args", the request's correlation id).
+    ''' </summary>
     Public Sub Initialize(path As String)
         Dim file = IO.Path.Combine(AppContext.BaseDirectory, path.Replace("\"c, IO.Path.DirectorySeparatorChar))
         Log.Logger = New LoggerConfiguration() _
             .MinimumLevel.ControlledBy(LevelSwitch) _
-            .WriteTo.File(file, rollingInterval:=RollingInterval.Day) _
+            .Enrich.FromLogContext() _
+            .WriteTo.File(file, rollingInterval:=RollingInterval.Day,
+                          outputTemplate:="{Timestamp:yyyy-MM-dd HH:mm:ss.fff zzz} [{Level:u3}] {Message:lj} {Properties:j}{NewLine}{Exception}") _
             .CreateLogger()
     End Sub
 

@@ -131,6 +131,7 @@ Public Class MyAppClient
 
         ' Every ExecuteReport overload ends here, so request-level behaviour belongs in
         ' Report_GetAsync.
+        param.ApplyLoadingConfiguration(filter)
         Return Await Report_GetAsync(param)
 
 

@@ -123,8 +123,11 @@ static class BelvevanApi
             var value = given?[Text(v["keyword"])] is { } g ? Text(g) : v["defecto"] is { } d ? Text(d) : null;
             if (value is not null) rows = Filter(rows, r => Get(r, Text(v["campo"])), Text(v["operador"]), value);
         }
-        foreach (var f in body["Expresion"]?.AsArray().OfType<JsonObject>() ?? [])
-            rows = Filter(rows, r => Get(r, Text(f["fi"])), Text(f["op"]), Text(f["val"]));
+        var conditions = body["Expresion"]?.AsArray().OfType<JsonObject>().ToList() ?? [];
+        foreach (var f in conditions) CheckOperator(Text(f["op"]));
+        // Several "=" on one field are alternatives (a filter by a list of values); the other conditions must all hold.
+        foreach (var any in conditions.GroupBy(f => Text(f["op"]) == "=" ? PathOf(Text(f["fi"])) : (object)f))
+            rows = rows.Where(r => any.Any(f => Holds(Get(r, Text(f["fi"])), Text(f["op"]), Text(f["val"])))).ToList();
         var search = Text(body["QuerySearch"]);
         if (search != "") rows = rows.Where(r => columns.Any(c => Get(r, Text(c["dato"])).Contains(search, StringComparison.OrdinalIgnoreCase))).ToList();
 

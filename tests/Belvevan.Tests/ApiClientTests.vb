@@ -173,6 +173,20 @@ Public Class ApiClientTests
     End Function
 
     <Fact>
+    Public Async Function AFilterByAListOfValuesKeepsTheRowsOfAnyOfThem() As Task
+        Dim numeros As New InformeDeFacturas()
+        numeros.AddFilterIn("Numero", {"F-2024-003", "F-2024-010"})
+        Await numeros.ExecuteQueryAsync(Api.Client(), 1, 20)
+        Assert.Equal({"F-2024-003", "F-2024-010"}, numeros.Rows.Select(Function(f) f.Numero).ToArray())
+
+        Dim pagadas As New InformeDeFacturas()
+        pagadas.AddFilterIn("cliente", {Guid.Parse(CafeteriaSol), Guid.Parse("0fd630f1-f29d-4da9-953f-48f1a09f76b5")})
+        pagadas.AddFilter(pagadas.GetColIDByProperty("Pagada"), "=", True)
+        Await pagadas.ExecuteQueryAsync(Api.Client(), 1, 20)
+        Assert.Equal({"F-2024-003", "F-2024-005", "F-2024-008", "F-2024-009", "F-2024-011", "F-2024-012"}, pagadas.Rows.Select(Function(f) f.Numero).OrderBy(Function(n) n).ToArray())
+    End Function
+
+    <Fact>
     Public Async Function MyAppClientReportsGoWithItsAppHeaders() As Task
         Dim app = New BelvevanExternalAppSettings(Guid.Parse(AppId), AppToken)
         Dim client As New MyAppClient(app, "oficina-principal", "ana@oficina.example")
@@ -187,6 +201,14 @@ Public Class ApiClientTests
         Assert.Equal((Net.HttpStatusCode.Unauthorized, "Aplicación no autorizada"), (refused.httpResponseGeneric.ResponseCode, refused.Description))
         Dim otherUser = Await New MyAppClient(app, "oficina-principal", "nadie@oficina.example").ExecuteReport(InformeFacturas)
         Assert.Equal("Usuario desconocido: nadie@oficina.example", otherUser.Description)
+    End Function
+
+    <Fact>
+    Public Async Function MyAppClientTakesAGridsLoadingConfiguration() As Task
+        Dim client As New MyAppClient(New BelvevanExternalAppSettings(Guid.Parse(AppId), AppToken), "oficina-principal", "ana@oficina.example")
+        Dim cfg As New LoadDataReportC With {.Top = 2, .Skip = 2, .Sorts = {New OrdenDescriptorC("Numero", OrderModeE.Descendiente)}}
+        Dim r = Await client.ExecuteReport(New ReportRequestParameters(InformeFacturas, 0), cfg)
+        Assert.Equal({"F-2024-010", "F-2024-009"}, r.DataList.GetRows().Select(Function(f) f("Numero")).ToArray())
     End Function
 
     <Fact>

@@ -141,6 +141,23 @@ Public Class PGClientTests
     End Sub
 
     <Fact>
+    Public Sub BatchProgressCountsEachRowOnce()
+        Using db = WithTable("t_progress", "n int primary key")
+            db.ExecuteNonQuery("INSERT INTO t_progress SELECT generate_series(1, 25)")
+            For Each start In {0, 4}
+                Dim reader = db.InitializeBatchReading("SELECT count(*) FROM t_progress", "SELECT n FROM t_progress ORDER BY n", 7, start)
+                For i = 1 To 10
+                    Assert.True(reader.ReadNextRow())
+                Next
+                Assert.Equal((10, start + 10), (reader.Stats_TotalProcessed, reader.Stats_CurrentPosition))
+                While reader.ReadNextRow()
+                End While
+                Assert.Equal((25 - start, 100D), (reader.Stats_TotalProcessed, reader.Stats_Percentage))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Async Function ExecuteNonQueryCountsTheRowsAffected() As Task
         Using db = WithTable("t_exec", "n int, v int")
             Assert.Equal(5, db.ExecuteNonQuery("INSERT INTO t_exec SELECT g, 0 FROM generate_series(1, 5) g"))

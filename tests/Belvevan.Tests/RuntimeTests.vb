@@ -1,5 +1,8 @@
 ' Debouncer, SerialQueue, ExpirableValue(Async), BackgroundTaskQueue, the API call log (Logs over
 ' Serilog) and the ambient session.
+Imports Microsoft.AspNetCore.Builder
+Imports Microsoft.AspNetCore.Http
+Imports Microsoft.Extensions.DependencyInjection
 Imports Serilog
 Imports Serilog.Events
 
@@ -144,6 +147,42 @@ Public Class ApiLogTests
             Log.Logger = before
         End Try
     End Sub
+
+    <Fact>
+    Public Async Function TheLogFileHoldsEachEventsValuesAndItsRequestsId() As Task
+        Dim before = Log.Logger
+        Dim folder = "logs-" & Guid.NewGuid().ToString("N")
+        Logs.Initialize(folder & "\log.txt")
+        Logs.SetLoggingLevel(LogEventLevel.Debug)
+        Try
+            Await Api.Client().RowsGetAsync(Guid.Parse(SeccionFacturas), False, New RowsRequestParameters())
+            Dim wrongSecret As New BelvevanClientC(New BelvevanClientSettings(EndPoint, Guid.Parse(ApiKey), "otro-secreto"))
+            Await wrongSecret.RowsGetAsync(Guid.Parse(SeccionFacturas), False, New RowsRequestParameters())
+            Logs.Debug("texto", New With {.Cliente = "Talleres Norte", .Total = 90})
+            Dim app As New ApplicationBuilder(New ServiceCollection().BuildServiceProvider())
+            app.UseCorrelationId()
+            app.Run(Function(c)
+                        Logs.Warning("en la peticion")
+                        Return Task.CompletedTask
+                    End Function)
+            Dim request As New DefaultHttpContext()
+            request.Request.Headers(CorrelationIdMiddleware.HeaderName) = "abc"
+            Await app.Build()(request)
+        Finally
+            Log.CloseAndFlush()
+            Log.Logger = before
+            Logs.SetLoggingLevel(LogEventLevel.Information)
+        End Try
+
+        Dim lines = IO.Directory.GetFiles(IO.Path.Combine(AppContext.BaseDirectory, folder)).SelectMany(AddressOf IO.File.ReadLines).ToList()
+        Dim ok = lines.Single(Function(l) l.Contains("API Call Successful"))
+        Dim refused = lines.Single(Function(l) l.Contains("Client Error"))
+        Assert.All({ok, refused}, Sub(l) Assert.Contains(EndPoint, l))
+        Assert.Contains("""StatusCode"":200", ok)
+        Assert.Contains("""StatusCode"":401", refused)
+        Assert.Contains("Talleres Norte", lines.Single(Function(l) l.Contains("texto")))
+        Assert.Contains("abc", lines.Single(Function(l) l.Contains("en la peticion")))
+    End Function
 
     <Fact>
     Public Sub SessionScopesNestAndReachTheReplies()

@@ -24,15 +24,13 @@ Namespace Database.Definitions
 
     Public ReadOnly Property Stats_TotalProcessed As Integer
       Get
-        Dim currentBatchProcessed As Integer = If(CurrentBatch IsNot Nothing, CurrentBatch.CurrentPosition, 0)
-        Return (Read_CurrentPosition + currentBatchProcessed - Read_StartPosition)
+        Return (Read_CurrentPosition - Read_StartPosition)
       End Get
     End Property
 
     Public ReadOnly Property Stats_CurrentPosition As Integer
       Get
-        Dim currentBatchProcessed As Integer = If(CurrentBatch IsNot Nothing, CurrentBatch.CurrentPosition, 0)
-        Return (Read_CurrentPosition + currentBatchProcessed)
+        Return Read_CurrentPosition
       End Get
     End Property
 
