@@ -85,6 +85,7 @@ Public Class CookiesDePrueba
     End Function
 End Class
 
+<Collection("API")>
 Public Class ApiClientTests
 
     <Fact>

@@ -108,6 +108,8 @@ Public Class QueueTests
 
 End Class
 
+' Not beside ApiClientTests: the events of their calls would reach the logger these tests set.
+<Collection("API")>
 Public Class ApiLogTests
 
     Private Class ListSink
@@ -175,13 +177,11 @@ Public Class ApiLogTests
         End Try
 
         Dim lines = IO.Directory.GetFiles(IO.Path.Combine(AppContext.BaseDirectory, folder)).SelectMany(AddressOf IO.File.ReadLines).ToList()
-        Dim ok = lines.Single(Function(l) l.Contains("API Call Successful"))
-        Dim refused = lines.Single(Function(l) l.Contains("Client Error"))
-        Assert.All({ok, refused}, Sub(l) Assert.Contains(EndPoint, l))
-        Assert.Contains("""StatusCode"":200", ok)
-        Assert.Contains("""StatusCode"":401", refused)
-        Assert.Contains("Talleres Norte", lines.Single(Function(l) l.Contains("texto")))
-        Assert.Contains("abc", lines.Single(Function(l) l.Contains("en la peticion")))
+        ' Other tests may log at the same time: each line is looked for by what it holds.
+        Assert.Contains(lines, Function(l) l.Contains("API Call Successful") AndAlso l.Contains(EndPoint) AndAlso l.Contains("""StatusCode"":200"))
+        Assert.Contains(lines, Function(l) l.Contains("Client Error") AndAlso l.Contains(EndPoint) AndAlso l.Contains("""StatusCode"":401"))
+        Assert.Contains(lines, Function(l) l.Contains("texto") AndAlso l.Contains("Talleres Norte"))
+        Assert.Contains(lines, Function(l) l.Contains("en la peticion") AndAlso l.Contains("abc"))
     End Function
 
     <Fact>
