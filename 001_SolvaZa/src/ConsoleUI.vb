@@ -546,11 +546,12 @@ Public Module ConsoleUI
         For Each row In LogoRows
             Console.WriteLine($"{FgBrightWhite}{row}{Reset}")
         Next
-        ' Records the separator's row so the animation can return to it.
-        Dim separatorRow As Integer = Console.CursorTop
         Console.WriteLine(CenteredBrandSeparator(maxLen, 0))
         Console.WriteLine(Centered($"desktop launcher · v{GetLauncherVersion()}", maxLen, FgGray))
         Console.WriteLine()
+        ' Records the separator's row so the animation can return to it: three lines up, read after
+        ' they are written, since writing them may scroll the screen.
+        Dim separatorRow As Integer = Console.CursorTop - 3
         ' If cursor positioning throws, for example when output is redirected, the animation is
         ' skipped and the static separator remains.
         Try

@@ -44,20 +44,24 @@ Public Module SelfUpdate
 
         Dim script = "@echo off" & vbCrLf &
                      "setlocal" & vbCrLf &
+                     "set ""NUEVO=%~1""" & vbCrLf &
+                     "set ""DESTINO=%~2""" & vbCrLf &
                      "set TRIES=0" & vbCrLf &
                      ":wait" & vbCrLf &
                      "timeout /t 1 /nobreak >nul" & vbCrLf &
-                     "move /y """ & newExePath & """ """ & exePath & """ >nul 2>&1" & vbCrLf &
+                     "move /y ""%NUEVO%"" ""%DESTINO%"" >nul 2>&1" & vbCrLf &
                      "if not errorlevel 1 goto done" & vbCrLf &
                      "set /a TRIES+=1" & vbCrLf &
                      "if %TRIES% lss 30 goto wait" & vbCrLf &
                      "exit /b 1" & vbCrLf &
                      ":done" & vbCrLf &
-                     "start """" """ & exePath & """ " & argsJoined & vbCrLf &
+                     "start """" ""%DESTINO%"" " & argsJoined & vbCrLf &
                      "(goto) 2>nul & del ""%~f0""" & vbCrLf
 
         File.WriteAllText(scriptPath, script, Encoding.ASCII)
-        Dim psi As New ProcessStartInfo("cmd.exe", $"/c ""{scriptPath}""") With {
+        ' The paths go as arguments (the script is ASCII, a path with other letters would lose them);
+        ' cmd /c drops the outer pair of quotes.
+        Dim psi As New ProcessStartInfo("cmd.exe", $"/c """"{scriptPath}"" ""{newExePath}"" ""{exePath}""""") With {
             .UseShellExecute = True,
             .CreateNoWindow = True,
             .WindowStyle = ProcessWindowStyle.Hidden
@@ -67,7 +71,7 @@ Public Module SelfUpdate
 
     Private Function JoinArgs(args As String()) As String
         If args Is Nothing OrElse args.Length = 0 Then Return ""
-        Return String.Join(" ", args.Select(Function(a) """" & a.Replace("""", """""") & """"))
+        Return String.Join(" ", args.Select(Function(a) """" & a.Replace("""", """""").Replace("%", "%%") & """"))
     End Function
 
     Private Function NormalizeBase(url As String) As String

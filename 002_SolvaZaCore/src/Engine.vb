@@ -406,13 +406,14 @@ Public Module Engine
             End If
 
             si.EnvironmentVariables.Remove("WEBVIEW2_USER_DATA_FOLDER")
-            Dim proc = Process.Start(si)
+            Using proc = Process.Start(si)
 
-            Await Task.Delay(2500)           ' tiempo de gracia para arrancar
+                Await Task.Delay(2500)           ' tiempo de gracia para arrancar
 
-            If proc IsNot Nothing AndAlso proc.HasExited Then
-                Return New ResultadoArranque With {.Estado = EstadoArranque.Petado, .CodigoSalida = proc.ExitCode}
-            End If
+                If proc IsNot Nothing AndAlso proc.HasExited Then
+                    Return New ResultadoArranque With {.Estado = EstadoArranque.Petado, .CodigoSalida = proc.ExitCode}
+                End If
+            End Using
 
             PurgarVersionesAntiguas(version)
             Return New ResultadoArranque With {.Estado = EstadoArranque.Arrancado}

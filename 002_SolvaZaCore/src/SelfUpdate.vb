@@ -111,7 +111,7 @@ Public Module SelfUpdate
     Private Function JoinArgs(args As String()) As String
         If args Is Nothing OrElse args.Length = 0 Then Return ""
         Return String.Join(" ", args.Select(
-            Function(arg) """" & arg.Replace("""", """""") & """"))
+            Function(arg) """" & arg.Replace("""", """""").Replace("%", "%%") & """"))
     End Function
 
     Private Function NormalizeBase(url As String) As String
@@ -150,7 +150,7 @@ Public Module SelfUpdate
 
             Dim newExePath As String = exePath & ".new"
             TryDelete(newExePath)
-            TryDelete(exePath & ".part")
+            TryDelete(newExePath & ".part")
 
             Await DownloadAsync(settings, latest.ToString(), newExePath, progreso)
 
@@ -160,7 +160,7 @@ Public Module SelfUpdate
         Catch ex As Exception
             Log.Warning(ex, "Self-update check failed; continuing with current version.")
             If exePath.IsNotEmpty Then
-                TryDelete(exePath & ".part")
+                TryDelete(exePath & ".new.part")
                 TryDelete(exePath & ".new")
             End If
             Return False

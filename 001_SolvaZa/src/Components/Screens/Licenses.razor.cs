@@ -164,8 +164,8 @@ public class Licenses : FlowComponent
         builder.OpenElement(76, "div");
         builder.AddAttribute(77, "class", "contenido plano lista");
 
-        // The search box only appears with more than six licences. With six or fewer, _buscar can
-        // still hold an old value, and the list stays filtered by it.
+        // The search box only appears with more than six licences. Forgetting one down to six
+        // clears the filter (Olvidar), so no hidden text keeps the list filtered.
         if (Flow.Licenses.Count > 6)
         {
             builder.OpenElement(78, "div");
@@ -366,6 +366,7 @@ public class Licenses : FlowComponent
         {
             await Task.Run(() => Flow.Olvidar(lic));
             Cancelar();
+            if (Flow.Licenses.Count <= 6) _buscar = "";
         }
         finally
         {
