@@ -33,7 +33,7 @@ Public Class BelvevanDynamicRowDTO
 			Return Me.allValues.Item(key.ToString())
 		End Get
 		Set(value As Object)
-			Me.allValues.Add(key.ToString(), value)
+			Me.allValues(key.ToString()) = value
 		End Set
 	End Property
 	Public ReadOnly Property Keys As ICollection Implements IDictionary.Keys
@@ -58,7 +58,7 @@ Public Class BelvevanDynamicRowDTO
 	End Property
 	Public ReadOnly Property SyncRoot As Object Implements ICollection.SyncRoot
 		Get
-			Return False
+			Return Me
 		End Get
 	End Property
 
@@ -228,7 +228,7 @@ Public Class BelvevanDynamicRowDTO
 					_ID = value.Value.ToString
 				ElseIf value.Key.LikeMIgnoreCase("plantillapid", "seccionid", "seccion id", "secciónid", "sección id") Then
 					_SectionId = value.Value.ToString
-				ElseIf Title = "" AndAlso Not IsGUID(Title) Then
+				ElseIf Title = "" AndAlso Not IsGUID(value.Value?.ToString) Then
 					_Title = value.Value.ToString
 
 					'buscar icono si es un view:

@@ -104,9 +104,11 @@ Public Class HttpResponseGeneric
             Estado = Nothing
 
         Catch ex As Exception
-            ' The status passed in is kept, so a reply that fails to parse can still report Ok as
-            ' True with no data.
+            ' A 200 reply that fails to parse becomes a 502 (an invalid reply from the server), so
+            ' Ok is False; any other status passed in is kept.
+            If Ok Then ResponseCode = HttpStatusCode.BadGateway
             Description = "No se ha podido procesar la solicitud"
+            ErrorNotices.Add(Description)
         End Try
 
 

@@ -12,6 +12,6 @@ Public Class SessionConfirmRegistrationResponse
             Me.userId = Obj.Obj_Respuesta_PN.ReadSTR("entidadid", "")
             Me.email = Obj.Obj_Respuesta_PN.ReadSTR("identificador", "")
         End If
-        Obj.Dispose()
+        Obj?.Dispose()
     End Sub
 End Class

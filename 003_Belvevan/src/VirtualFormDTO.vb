@@ -1026,8 +1026,9 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
             End Get
             Set(newValue As Date?)
                 ' On write, Nothing clears the field and TIME is written with ToSQL_Time.
-                ' Date.MinValue clears the field, and any other date is written with ToSQL as
-                ' given, with no time-zone shift, unlike WithValue(Date?).
+                ' Date.MinValue clears the field, and any other date is written with ToSQL;
+                ' DateAndTime is first taken back to UTC from ParentForm.TimeZone, as in
+                ' WithValue(Date?).
                 If Not newValue.HasValue Then
                     Me.Value = ""
                     Return
@@ -1037,6 +1038,7 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
                     Return
                 End If
                 If newValue.HasValue AndAlso newValue.Value <> Date.MinValue Then
+                    If Me.FormatEnum = FieldFormatE.DateAndTime Then newValue = newValue.ToUTC_PN(Me.ParentForm.TimeZone)
                     Me.Value = newValue.ToSQL(False)
                     Return
                 End If
@@ -1080,6 +1082,7 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
                 ' For formats other than TIME, DATE and DateAndTime, the setter leaves Value
                 ' untouched.
                 If Me.FormatEnum = FieldFormatE.DATE OrElse Me.FormatEnum = FieldFormatE.DateAndTime Then
+                    If Me.FormatEnum = FieldFormatE.DateAndTime Then newValue = ToUTC_PN(newValue, Me.ParentForm.TimeZone).Value
                     Me.Value = newValue.ToSQL(False)
                 End If
             End Set

@@ -21,6 +21,19 @@ Public Class RepliesTests
     End Sub
 
     <Fact>
+    Public Sub AnOkReplyThatIsNotJsonIsAFailure()
+        Dim broken As New HttpResponseGeneric("informe", "<html>Error</html>", Net.HttpStatusCode.OK, 5)
+        Assert.False(broken.Ok)
+        Assert.Equal({"No se ha podido procesar la solicitud"}, broken.ErrorNotices.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmingARegistrationWithoutAReplyLeavesItsFieldsEmpty()
+        Dim r As New SessionConfirmRegistrationResponse(Nothing)
+        Assert.Null(r.userId)
+    End Sub
+
+    <Fact>
     Public Sub ReadsTheRowsOfASection()
         Dim id1 = "11111111-2222-3333-4444-555555555555"
         Dim r = RowsGetResponse.FromJson(Reply("{""campos"":[{""keyword"":""Nombre"",""nombrenativo"":""nombre"",""formato"":5,""pestana"":""General"",""x"":10,""ancho"":200}," &
@@ -78,6 +91,13 @@ Public Class RepliesTests
     End Sub
 
     <Fact>
+    Public Sub AssigningAColumnOfARowReplacesItsValue()
+        Dim row As New BelvevanDynamicRowDTO(New Dictionary(Of String, Object) From {{"id", "r1"}, {"nombre", "Ana"}}, Nothing)
+        row.Item("nombre") = "Luis"
+        Assert.Equal(Of Object)("Luis", row.GetValue("nombre"))
+    End Sub
+
+    <Fact>
     Public Sub ReadsADynamicDocumentAndItsMail()
         Dim doc = DynamicDocumentResponse.FromJson(Reply("{""estado"":1,""url"":""https://x.example/f.pdf"",""nombre"":""f.pdf""," &
             """docdinamico"":{""id"":""11111111-2222-3333-4444-555555555555"",""titulo"":""Factura"",""seccion"":{""iconoid"":""i""},""preguntas"":[{""keyword"":""anio""},{""keyword"":""mes""}]}," &
@@ -132,6 +152,26 @@ Public Class RepliesTests
         Dim alta = a.FindValueByToken("c2")
         Assert.Equal(New Date(2024, 7, 1, 12, 0, 0), alta.Value_DateTimeNullable.Value)
         Assert.Equal("2024-12-31 23:30:00", alta.WithValue(CType(New Date(2025, 1, 1, 0, 30, 0), Date?)).Value)
+    End Sub
+
+    <Fact>
+    Public Sub ADateTimeReadAndWrittenBackThroughTheNullableValueKeepsIt()
+        Dim alta = New VirtualFormDTO(JsonDocument.Parse(Form("Ana", False)).RootElement, "Europe/Madrid").FindValueByToken("c2")
+        alta.Value_DateTimeNullable = alta.Value_DateTimeNullable
+        Assert.Equal("2024-07-01 10:00:00", alta.Value)
+    End Sub
+
+    <Fact>
+    Public Sub ADateTimeReadAndWrittenBackThroughTheValueKeepsIt()
+        Dim alta = New VirtualFormDTO(JsonDocument.Parse(Form("Ana", False)).RootElement, "Europe/Madrid").FindValueByToken("c2")
+        alta.Value_DateTime = alta.Value_DateTime
+        Assert.Equal("2024-07-01 10:00:00", alta.Value)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheOriginOfADataFlowParent()
+        Dim parent As New DataFlowParentDTO(JsonDocument.Parse("{""modoauto"":""1"",""origenid"":""o1"",""origennombre"":""Pedido 7""}").RootElement)
+        Assert.Equal(("o1", "Pedido 7"), (parent.OriginID, parent.OriginName))
     End Sub
 
 End Class
