@@ -18,10 +18,9 @@ Public Class File_SigURLGetResponse
             Dim fl = Obj.Obj_Respuesta_PN.ReadProperty("archivo")
             If fl.EsNulo = False Then
                 File = New BelvevanFileDTO(fl)
-                ' Disposal happens only on this path, after the file has been read.
-                Obj.Dispose()
             End If
         End If
+        Obj.Dispose()
     End Sub
 
 End Class

@@ -44,10 +44,11 @@ Public Class FormResponse
     Sub New(Obj As HttpResponseGeneric, timezone As String)
         MyBase.New(Obj)
 
-        Iniciar(Obj, timezone)
-
-        ' Runs only if Iniciar did not throw.
-        Obj.Dispose()
+        Try
+            Iniciar(Obj, timezone)
+        Finally
+            Obj.Dispose()
+        End Try
     End Sub
 
 
