@@ -60,6 +60,16 @@ Public Class InjectedPet
     Public Overrides ReadOnly Property Table As String = "t_pets; DROP TABLE t_pets"
 End Class
 
+Public Enum PetKind
+    Cat
+    Dog
+End Enum
+
+Public Class KindedPet
+    Public Property Kind As PetKind
+    Public Property Age As Integer?
+End Class
+
 Public Class PGClientTests
 
     <Fact>
@@ -76,6 +86,16 @@ Public Class PGClientTests
                 Assert.Equal(user & "@" & name, db.ReadValue("SELECT current_user || '@' || current_database()"))
                 Assert.Equal(CInt(port), db.Port)
             End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AUriThatAsksForTlsDoesNotConnectInTheClear()
+        ' The test server has no TLS, so a client that asks for it cannot connect.
+        Dim opts As New PGClientOptions With {.UseSsl = False}
+        For Each mode In {"verify-full", "REQUIRE"}
+            Assert.ThrowsAny(Of Npgsql.NpgsqlException)(
+                Function() New PGClient($"postgres://{Setting("USER")}:{Setting("PASSWORD")}@{Setting("HOST")}:{Setting("PORT")}/{Setting("DB")}?sslmode={mode}", opts))
         Next
     End Sub
 
@@ -204,9 +224,73 @@ Public Class PGClientTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SavesTextThatStartsLikeAFunctionCallAsText()
+        Dim text = "to_tsvector(x) finds words"
+        Using db = WithTable("t_fts", "id int primary key, note text")
+            Assert.Equal(1, db.InsertRecord("t_fts", Row("id", "1", "note", text)))
+            Assert.Equal(1, db.InsertRecords("t_fts", New List(Of Dictionary(Of String, String)) From {Row("id", "2", "note", text)}))
+            Assert.Equal(1, db.InsertOrUpdateRecord("t_fts", Row("id", "3", "note", text), "id"))
+            Assert.Equal(1, db.UpdateRecord("t_fts", Row("note", text & "!"), "id", "1"))
+            Assert.Equal({text & "!", text, text}, db.ReadList("SELECT note FROM t_fts ORDER BY id"))
+        End Using
+    End Sub
+
+End Class
+
+<CollectionDefinition("PG role password", DisableParallelization:=True)>
+Public Class PGRolePasswordCollection
+End Class
+
+' Each test gives the test role another password for a while, so the collection runs alone.
+<Collection("PG role password")>
+Public Class PGClientPasswordTests
+
+    Private Shared Sub WithPassword(password As String, check As Action)
+        Using db = Connect()
+            db.ExecuteNonQuery($"ALTER ROLE CURRENT_USER PASSWORD '{password}'")
+            Try
+                check()
+            Finally
+                db.ExecuteNonQuery($"ALTER ROLE CURRENT_USER PASSWORD '{Setting("PASSWORD")}'")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AUriCarriesEscapedCredentialsAndAColonInThePassword()
+        WithPassword("pass:w@rd",
+            Sub()
+                For Each pass In {"pass%3Aw%40rd", "pass:w%40rd"}
+                    Using db As New PGClient($"postgres://{Setting("USER")}:{pass}@{Setting("HOST")}:{Setting("PORT")}/{Setting("DB")}",
+                                             New PGClientOptions With {.UseSsl = False})
+                        Assert.Equal("1", db.ReadValue("SELECT 1"))
+                    End Using
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub APasswordWithASemicolonAndAnEqualsSignConnects()
+        WithPassword("pass;w=rd",
+            Sub()
+                Using db As New PGClient(Setting("HOST"), CInt(Setting("PORT")), Setting("USER"), "pass;w=rd", Setting("DB"),
+                                         New PGClientOptions With {.UseSsl = False})
+                    Assert.Equal("1", db.ReadValue("SELECT 1"))
+                End Using
+            End Sub)
+    End Sub
+
 End Class
 
 Public Class PGClientRulesTests
+
+    <Fact>
+    Public Sub SetValuesSetsAnEnumFromItsText()
+        Dim pet As New KindedPet
+        SetValues(pet, Row("Kind", "Dog", "Age", "3"))
+        Assert.Equal((PetKind.Dog, CType(3, Integer?)), (pet.Kind, pet.Age))
+    End Sub
 
     <Fact>
     Public Async Function NullsAndEscapedTextComeBackIntactOnBothReadPaths() As Task

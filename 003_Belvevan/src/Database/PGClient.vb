@@ -186,14 +186,16 @@ Public Class PGClient
            connectionString.StartsWith("postgresql://", StringComparison.Ordinal) Then
 
             Dim uri As New Uri(connectionString)
-            Dim userInfo = uri.UserInfo.Split(":"c)
+            Dim userInfo = uri.UserInfo.Split(":"c, 2)
             If userInfo.Length < 2 Then
                 Throw New ArgumentException("URI connection string must include both user and password.", NameOf(connectionString))
             End If
 
-            Dim hasSslMode = uri.Query.Contains("sslmode=require")
+            Dim sslMode = System.Web.HttpUtility.ParseQueryString(uri.Query)("sslmode")
+            Dim hasSslMode = sslMode IsNot Nothing AndAlso {"require", "verify-ca", "verify-full"}.Contains(sslMode.ToLowerInvariant())
             Dim useSsl = _options.UseSsl OrElse hasSslMode
-            Return BuildConnectionString(uri.Host, uri.Port, userInfo(0), userInfo(1), uri.AbsolutePath.Trim("/"c), useSsl)
+            Return BuildConnectionString(uri.Host, uri.Port, System.Uri.UnescapeDataString(userInfo(0)), System.Uri.UnescapeDataString(userInfo(1)),
+                                         System.Uri.UnescapeDataString(uri.AbsolutePath.Trim("/"c)), useSsl)
         End If
 
         Return connectionString
@@ -205,9 +207,11 @@ Public Class PGClient
         If port <= 0 Then port = 5432
 
         ' VerifyFull validates the server certificate chain and host name.
-        Dim sslPart As String = If(useSsl, "SSLMode=VerifyFull;", "SSLMode=Disable;")
+        Dim sslPart As SslMode = If(useSsl, SslMode.VerifyFull, SslMode.Disable)
 
-        Return $"Server={host};Port={port};Userid={username};Password={password};Database={databaseName};{sslPart}"
+        Return (New NpgsqlConnectionStringBuilder With {
+            .Host = host, .Port = port, .Username = username, .Password = password, .Database = databaseName, .SslMode = sslPart
+        }).ToString()
     End Function
 
     ''' <summary>
@@ -804,7 +808,9 @@ Public Class PGClient
     End Sub
 
     Private Shared Function IsRawSqlExpression(value As String) As Boolean
-        Return value IsNot Nothing AndAlso value.StartsWith("to_tsvector(", StringComparison.Ordinal)
+        ' A record value is data: one that starts like a SQL call (to_tsvector(...)) is bound as a
+        ' parameter too, never pasted into the statement.
+        Return False
     End Function
 
     Private Shared Function MakeParameter(name As String, value As String) As NpgsqlParameter

@@ -69,6 +69,7 @@ Public Module ReflectionExtensions
                 targetType = underlying
             End If
         End If
+        If targetType.IsEnum Then Return [Enum].Parse(targetType, value)
         ' Conversion uses the current culture, so decimal separators in the text must match it.
         Return Convert.ChangeType(value, targetType)
     End Function

@@ -118,7 +118,7 @@ Namespace Database.Definitions
         Dim logNumRows As Integer = Me.Read_CurrentPosition - Me.logProcessed
 
         If logNumRows > 0 Then
-          Dim logMSPerRow As Double = Math.Round(CDbl(logTotalMS / logNumRows * 1000), 2)
+          Dim logMSPerRow As Double = Math.Round(CDbl(logTotalMS / logNumRows), 2)
           response = "+" & logNumRows.ToString() & " | " & Me.Stats_Percentage & "% | " & Me.Stats_TotalProcessed.ToString() & " of " & Me.Read_TotalResults & " | " & logMSPerRow.ToString & " ms/row"
         Else
           response = Me.Stats_TotalProcessed.ToString() & " of " & Me.Read_TotalResults

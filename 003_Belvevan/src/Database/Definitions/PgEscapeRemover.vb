@@ -190,6 +190,7 @@ Namespace Database.Definitions
                 Case Else
                   chars(index2) = _Output(i)(pos)
                   index2 += 1
+                  leaveNext = False
               End Select
             Next
 
