@@ -44,7 +44,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
 
 
     Public Sub SetResponse(json As String)
-        Dim document As JsonDocument = JsonDocument.Parse(json)
+        Using document As JsonDocument = JsonDocument.Parse(json)
         ' The payload may come wrapped in a "respuesta" object or bare. Without the wrapper, the
         ' root itself must hold "informe" and "listado".
         If document.RootElement.ReadProperty("respuesta").IsNotNull() Then
@@ -54,7 +54,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
         End If
         ' Any JsonElement still held from this document becomes unusable here, so the DTOs must
         ' take what they need during SetResponse.
-        document.Dispose()
+        End Using
     End Sub
 
     Public Sub SetResponse(jsonDocument As JsonElement)
@@ -85,9 +85,9 @@ Public MustInherit Class BelvevanReportBase(Of x)
     ''' "respuesta" object.
     ''' </summary>
     Public Sub SetResponseFromBytes(data() As Byte)
-        Dim document As JsonDocument = JsonDocument.Parse(System.Text.Encoding.UTF8.GetString(data.Gzip_Decompress()))
+        Using document As JsonDocument = JsonDocument.Parse(System.Text.Encoding.UTF8.GetString(data.Gzip_Decompress()))
         SetResponse(document.RootElement)
-        document.Dispose()
+        End Using
     End Sub
 
     Public MustOverride ReadOnly Property SectionID As String
@@ -144,7 +144,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
     Public ReadOnly Property ExistNextPage As Boolean
         Get
             ' Pages are 1-based. For example, on page 3 of 3 this is False.
-            Return Me.CurrentPage < Me.Response.DataList.TotalPages
+            Return Me.CurrentPage < Me.TotalPages
         End Get
     End Property
 
@@ -172,7 +172,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
 
     Public Sub LoadDefaultConfiguration() Implements IBelvevanReportBase.LoadDefaultConfiguration
         ' esto funcionará, pero hay que asegurarse de que no se "pierden" los datos actuales
-        Me.RequestParams = Me.DefaultParameters
+        Me.RequestParams = New ReportRequestParameters(Me.DefaultParameters)
     End Sub
 
     ' ============================== QUERY Properties ================================
@@ -486,22 +486,24 @@ Public MustInherit Class BelvevanReportBase(Of x)
     Public Async Function ExecuteQuery_NextPage_Async() As Task
         If Me.ExistNextPage = False Then
             Await Task.Yield()
+            Return
         End If
 
         ' The page number is advanced before the query. If the query throws,
         ' RequestParams.CurrentPage keeps the new value.
         Me.RequestParams.CurrentPage += 1
-        ' Paging clears the search text and turns off files and field details.
-        Await Me.ExecuteQueryAsync(Me._belvevanClient, Me.Session, Me.RequestParams.CurrentPage, Me.RequestParams.ResultsPerPage, "", Me.RequestParams.AdminMode)
+        ' Paging keeps the search text and turns off files and field details.
+        Await Me.ExecuteQueryAsync(Me._belvevanClient, Me.Session, Me.RequestParams.CurrentPage, Me.RequestParams.ResultsPerPage, Me.RequestParams.QuerySearch, Me.RequestParams.AdminMode)
     End Function
 
     Public Async Function ExecuteQuery_PreviousPage_Async() As Task
         If Me.ExistPreviousPage = False Then
             Await Task.Yield()
+            Return
         End If
 
         Me.RequestParams.CurrentPage -= 1
-        Await Me.ExecuteQueryAsync(Me._belvevanClient, Me.Session, Me.RequestParams.CurrentPage, Me.RequestParams.ResultsPerPage, "", Me.RequestParams.AdminMode)
+        Await Me.ExecuteQueryAsync(Me._belvevanClient, Me.Session, Me.RequestParams.CurrentPage, Me.RequestParams.ResultsPerPage, Me.RequestParams.QuerySearch, Me.RequestParams.AdminMode)
     End Function
 
 

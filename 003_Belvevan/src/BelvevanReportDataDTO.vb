@@ -116,24 +116,25 @@ Public Class BelvevanReportDataDTO
     End Sub
 
     ''' <summary>
-    ''' This constructor leaves Columns and ColumnsByKeyword Nothing, and the row iterators use
-    ''' Columns.
+    ''' This constructor leaves Columns and ColumnsByKeyword Nothing, and takes Count from the
+    ''' length of arrayData over the number of columns.
     ''' </summary>
     Public Sub New(columnas As List(Of String), arrayData() As String)
         Me.ColumnsLabels = columnas
         Me.ArrayRows = arrayData
+        If columnas.Count > 0 Then Me.Count = arrayData.Length \ columnas.Count
     End Sub
 
     Private Iterator Function mIteratorRows() As Generic.IEnumerable(Of BelvevanReportDataReaderBase)
         Dim Reader = New BelvevanReportDataReaderArray(Me)
-        Dim TotalColumnas = Me.Columns.Count
+        Dim TotalColumnas = Me.ColumnsLabels.Count
 
         ' CurrentRow holds the offset of a row's first cell in the flat ArrayRows, not the row
         ' number. Starting at minus the column count makes the first step land on 0. With 3
         ' columns, row 2 starts at 6.
         Reader.CurrentRow = -TotalColumnas
 
-        ' The loop runs Count times, so Count times Columns.Count must not exceed the length of
+        ' The loop runs Count times, so Count times ColumnsLabels.Count must not exceed the length of
         ' ArrayRows.
         For Row As Integer = 0 To Me.Count - 1
             Reader.CurrentRow += TotalColumnas

@@ -111,6 +111,56 @@ Public Class ApiClientTests
     End Function
 
     <Fact>
+    Public Sub ThereIsNoNextPageBeforeAnyQuery()
+        Assert.False(New InformeDeFacturas().ExecuteQuery_NextPage())
+    End Sub
+
+    <Fact>
+    Public Async Function ThePreviousPageOfTheFirstIsNotQueried() As Task
+        Dim informe As New InformeDeFacturas()
+        Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 5)
+        Await informe.ExecuteQuery_PreviousPage_Async()
+        Assert.Equal((1, 5), (informe.CurrentPage, informe.Rows.Count))
+    End Function
+
+    <Fact>
+    Public Async Function TheNextPageOfTheLastIsNotQueried() As Task
+        Dim informe As New InformeDeFacturas()
+        Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 20)
+        Await informe.ExecuteQuery_NextPage_Async()
+        Assert.Equal((1, 12), (informe.CurrentPage, informe.Rows.Count))
+    End Function
+
+    <Fact>
+    Public Async Function TheNextPageOfASearchKeepsTheSearch() As Task
+        Dim informe As New InformeDeFacturas()
+        Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 2, "Sol")
+        Dim total = informe.TotalResults
+        Await informe.ExecuteQuery_NextPage_Async()
+        Assert.Equal((2, total), (informe.CurrentPage, informe.TotalResults))
+        Assert.All(informe.Rows, Sub(f) Assert.Contains("Sol", f.Cliente))
+    End Function
+
+    <Fact>
+    Public Async Function LoadingTheDefaultConfigurationLeavesTheDefaultAsSaved() As Task
+        Dim informe As New InformeDeFacturas()
+        informe.AddFilter(informe.GetColIDByProperty("Pagada"), "=", True)
+        informe.SaveCurrentConfigurationAsDefault()
+        informe.LoadDefaultConfiguration()
+        informe.AddFilter("cliente", "=", Guid.Parse(CafeteriaSol))
+        informe.LoadDefaultConfiguration()
+        Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 20)
+        Assert.Equal(9, informe.TotalResults)
+    End Function
+
+    <Fact>
+    Public Sub ADataListBuiltFromColumnsAndAnArrayGivesItsRows()
+        Dim lista As New BelvevanReportDataDTO(New List(Of String) From {"Numero", "Cliente"}, {"F-1", "Sol", "F-2", "Norte"})
+        Assert.Equal({"Sol", "Norte"}, lista.GetRows().Select(Function(r) r("Cliente")).ToArray())
+        Assert.Equal("F-2", CStr(lista.GetRowsOBJ().Last()("Numero")))
+    End Sub
+
+    <Fact>
     Public Async Function AnApiErrorIsTheResponsesErrorAndTheReportsAError() As Task
         Dim client = Api.Client()
         Dim missing = Guid.NewGuid().STR
