@@ -45,15 +45,15 @@ Public MustInherit Class BelvevanReportBase(Of x)
 
     Public Sub SetResponse(json As String)
         Using document As JsonDocument = JsonDocument.Parse(json)
-        ' The payload may come wrapped in a "respuesta" object or bare. Without the wrapper, the
-        ' root itself must hold "informe" and "listado".
-        If document.RootElement.ReadProperty("respuesta").IsNotNull() Then
-            SetResponse(document.RootElement.ReadProperty("respuesta"))
-        Else
-            SetResponse(document.RootElement)
-        End If
-        ' Any JsonElement still held from this document becomes unusable here, so the DTOs must
-        ' take what they need during SetResponse.
+            ' The payload may come wrapped in a "respuesta" object or bare. Without the wrapper, the
+            ' root itself must hold "informe" and "listado".
+            If document.RootElement.ReadProperty("respuesta").IsNotNull() Then
+                SetResponse(document.RootElement.ReadProperty("respuesta"))
+            Else
+                SetResponse(document.RootElement)
+            End If
+            ' Any JsonElement still held from this document becomes unusable here, so the DTOs must
+            ' take what they need during SetResponse.
         End Using
     End Sub
 
@@ -86,7 +86,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
     ''' </summary>
     Public Sub SetResponseFromBytes(data() As Byte)
         Using document As JsonDocument = JsonDocument.Parse(System.Text.Encoding.UTF8.GetString(data.Gzip_Decompress()))
-        SetResponse(document.RootElement)
+            SetResponse(document.RootElement)
         End Using
     End Sub
 
