@@ -25,10 +25,10 @@ Public Module AesGcmCrypto
 		Dim nonce(NonceSize - 1) As Byte                        'Genera un vector de inicialización aleatoria (nonce) para el cifrado AES-GCM.
 		RandomNumberGenerator.Fill(nonce)
 
-		' The first 32 characters of the secret must be ASCII. Otherwise UTF-8 gives more than 32
-		' key bytes and AesGcm rejects the key.
-		Dim key As String = secret.Substring(0, Math.Min(32, secret.Length)).PadRight(32, "0"c)            'Se requiere una clave de 32 bytes para AES-GCM, por lo que se recorta o rellena el secreto para que tenga ese tamaño
-		Dim keybytes As Byte() = Encoding.UTF8.GetBytes(key)
+		' The secret's UTF-8 bytes, padded with "0" and cut to 32, so a secret with accents or "ñ"
+		' still gives the 32 key bytes AesGcm takes.
+		Dim keybytes As Byte() = Encoding.UTF8.GetBytes(secret.PadRight(32, "0"c))            'Se requiere una clave de 32 bytes para AES-GCM, por lo que se recorta o rellena el secreto para que tenga ese tamaño
+		Array.Resize(keybytes, 32)
 
 		Dim cipherText(data.Length - 1) As Byte
 		Dim tag(15) As Byte
@@ -60,8 +60,8 @@ Public Module AesGcmCrypto
 		Buffer.BlockCopy(encryptedData, 12, cipherText, 0, cipherText.Length)
 
 		' Must derive the key exactly as Encrypt does, or the tag check fails.
-		Dim key As String = secret.Substring(0, Math.Min(32, secret.Length)).PadRight(32, "0"c)         'Se requiere una clave de 32 bytes para AES-GCM, por lo que se recorta o rellena el secreto para que tenga ese tamaño
-		Dim keybytes As Byte() = Encoding.UTF8.GetBytes(key)
+		Dim keybytes As Byte() = Encoding.UTF8.GetBytes(secret.PadRight(32, "0"c))         'Se requiere una clave de 32 bytes para AES-GCM, por lo que se recorta o rellena el secreto para que tenga ese tamaño
+		Array.Resize(keybytes, 32)
 
 		Dim decryptedData(cipherText.Length - 1) As Byte
 		Using aes As New AesGcm(keybytes, 16)

@@ -300,6 +300,7 @@ Public Class BelvevanUserWebSession
 
     Public ReadOnly Property TwoFactorPending As Boolean
         Get
+            If Session Is Nothing Then Return False
             Return Session.TwoFAIsPending
         End Get
     End Property
@@ -430,13 +431,14 @@ Public Class BelvevanUserWebSession
     End Sub
 
     ''' <summary>
-    ''' The cookie is cleared and flushed first. The update then finds it empty, skips the backend,
-    ''' and only raises SessionChanged.
+    ''' The cookie is cleared and flushed first, and Session becomes an anonymous one. The update
+    ''' then finds the cookie empty, skips the backend, and only raises SessionChanged.
     ''' </summary>
     Public Async Function CloseSession() As Task(Of Boolean)
         Using Logs.BeginMeasure("CloseSession")
             Log.Information("Cerrando sesión")
             Me.BelvevanSesionIDCookie = ""
+            Me.Session = New BelvevanUserSessionDTO(Me.Request_UserIP, Me.Request_UserAgent)
             Await ActualizarCookiesNavegador()
             Await UpdateSessionAsync(True)
             Log.Information("Sesión cerrada")
@@ -533,12 +535,12 @@ Public Class BelvevanUserWebSession
         Try
             If mCookiesCambiadas IsNot Nothing Then
                 Dim cambiadas As List(Of String) = mCookiesCambiadas
-                ' The list is copied under the same lock as the setter, so the loop does not
-                ' iterate a list being added to.
+                ' The list is copied and replaced under the same lock as the setter, so the loop
+                ' does not iterate a list being added to and no key set meanwhile is lost.
                 SyncLock Me
                     cambiadas = mCookiesCambiadas.ToList
+                    mCookiesCambiadas = New List(Of String)
                 End SyncLock
-                mCookiesCambiadas = New List(Of String)
 
                 For Each key In cambiadas
                     ' This writes the current value, so a key listed twice is written twice with

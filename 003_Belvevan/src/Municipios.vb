@@ -101,10 +101,9 @@ Public Module Municipios
 
         Dim normQuery = ValidationUtils.NormalizeLocationName(query)
         Dim candidates As IEnumerable(Of MunicipioData) = AllMunicipios
-        ' The province code is not trimmed, and an unknown code searches the whole catalogue
-        ' instead of returning nothing.
-        If codigoProvincia.IsNotEmpty() AndAlso _porProvincia.ContainsKey(codigoProvincia) Then
-            candidates = _porProvincia(codigoProvincia)
+        ' The province code is trimmed, and an unknown code leaves no candidates.
+        If codigoProvincia.IsNotEmpty() Then
+            candidates = GetMunicipiosByProvincia(codigoProvincia)
         End If
 
         ' 1) Coincidencia exacta (case-insensitive + sin tildes) contra cada componente del nombre
@@ -144,9 +143,9 @@ Public Module Municipios
 
     ''' <summary>Devuelve True si el nombre coincide (normalizado) con algún municipio. Si <paramref name="codigoProvincia"/> no se indica, acepta homónimos entre provincias.</summary>
     Public Function IsValidMunicipio(nombre As String, Optional codigoProvincia As String = Nothing) As Boolean
-        ' Because of the partial fallback in SearchMunicipio, a near match of a name also counts
-        ' as valid.
-        Return GetMunicipio(nombre, codigoProvincia) IsNot Nothing
+        ' A near match from the partial fallback in SearchMunicipio does not count as valid.
+        Dim m = GetMunicipio(nombre, codigoProvincia)
+        Return m IsNot Nothing AndAlso m.Nombre.Split("/"c).Any(Function(part) ValidationUtils.NormalizeLocationName(part).EqualsIgnoreCase(ValidationUtils.NormalizeLocationName(nombre)))
     End Function
 
 End Module

@@ -36,8 +36,10 @@ Public Class RateLimiter
 
         ' A blocked key is not counted further. With maxAttempts 5, calls 1 to 5 return True and
         ' later calls return False until the next clear.
-        If IsBlocked(key) Then Return False
-        _attempts.AddOrUpdate(key, 1, Function(a, value) value + 1)
+        SyncLock _attempts
+            If IsBlocked(key) Then Return False
+            _attempts.AddOrUpdate(key, 1, Function(a, value) value + 1)
+        End SyncLock
 
         Return True
     End Function

@@ -88,7 +88,7 @@ Public Class SerialQueue
                     action()
                 End Sub,
                 cancellationToken,
-                TaskContinuationOptions.ExecuteSynchronously,
+                TaskContinuationOptions.ExecuteSynchronously Or TaskContinuationOptions.LazyCancellation,
                 TaskScheduler.Default
             )
             Return _lastTask

@@ -24,12 +24,14 @@ Public Class SlidingCounter
 
         ' Timestamps older than the window are dropped first, so Count covers only the window.
         ' Rejected calls are not recorded.
-        While _timestamps.TryPeek(peek) AndAlso peek < cutoff
-            _timestamps.TryDequeue(peek)
-        End While
+        SyncLock _timestamps
+            While _timestamps.TryPeek(peek) AndAlso peek < cutoff
+                _timestamps.TryDequeue(peek)
+            End While
 
-        If _timestamps.Count >= _maxEvents Then Return False
-        _timestamps.Enqueue(now)
+            If _timestamps.Count >= _maxEvents Then Return False
+            _timestamps.Enqueue(now)
+        End SyncLock
         Return True
     End Function
 

@@ -152,6 +152,12 @@ Public Class CryptoTests
         Assert.Null(AesGcmCrypto.Encrypt(Array.Empty(Of Byte)(), secret))
     End Sub
 
+    <Fact>
+    Public Sub AesGcmTakesASecretWithAnEnye()
+        Dim c = AesGcmCrypto.Encrypt("secreto", "contraseña")
+        Assert.Equal("secreto", AesGcmCrypto.Decrypt(c, "contraseña"))
+    End Sub
+
 End Class
 
 Public Class RateLimitTests
@@ -223,6 +229,13 @@ Public Class PostalCodeTests
         Assert.Empty(Municipios.SearchMunicipio("Oviedo", "28"))
         Assert.Equal(2, Municipios.GetMunicipiosByProvincia("33").Count)
         Assert.False(Municipios.IsValidMunicipio("Zzz"))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyAWholeNameIsAValidMunicipality()
+        Assert.True(Municipios.IsValidMunicipio("oviedo"))
+        Assert.True(Municipios.IsValidMunicipio("Alacant"))
+        Assert.False(Municipios.IsValidMunicipio("Ovied"))
     End Sub
 
 End Class

@@ -51,6 +51,25 @@ Public Class QueueTests
     End Function
 
     <Fact>
+    Public Async Function SerialQueueKeepsOrderWhenAQueuedItemIsCancelled() As Task
+        Dim q As New SerialQueue()
+        Dim gate As New TaskCompletionSource()
+        Dim first = q.Enqueue(Function() gate.Task)
+        Using cts As New Threading.CancellationTokenSource()
+            Dim skipped = q.Enqueue(Sub()
+                                    End Sub, cts.Token)
+            cts.Cancel()
+            Dim third = q.Enqueue(Sub()
+                                  End Sub)
+            Await Task.Delay(100)
+            Assert.False(third.IsCompleted)
+            gate.SetResult()
+            Await third
+            Assert.True(skipped.IsCanceled)
+        End Using
+    End Function
+
+    <Fact>
     Public Async Function ExpirableValuesReloadOnlyWhenExpiredOrEmpty() As Task
         Dim calls = 0
         Dim cached As New ExpirableValue(Of String)(Function()

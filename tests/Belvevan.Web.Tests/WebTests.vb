@@ -164,6 +164,30 @@ Public Class WebTests
     End Function
 
     <Fact>
+    Public Async Function ClosingTheSessionSignsTheUserOut() As Task
+        Assert.False(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("HTTPS_PROXY")), "No stand-in server: run the tests with test.sh.")
+        BelvevanClientC.DefaultSession = New BelvevanUserSessionDTO()
+        Dim app = SessionApp(New BelvevanClientC(New BelvevanClientSettings(EndPoint, Guid.Parse(ApiKey), Secret)), New Navegador())
+        app.Run(Async Function(c)
+                    Dim session = c.RequestServices.GetRequiredService(Of BelvevanUserWebSession)()
+                    Await session.SignInAsync(New SignInModel With {.UserEmail = "ana@oficina.example", .Password = "Oficina-2024"})
+                    Dim signedIn = session.IsLogged
+                    Await session.CloseSession()
+                    Await c.Response.WriteAsync($"{signedIn} {session.IsLogged}")
+                End Function)
+        Dim http = Await StartAsync(app)
+        Assert.Equal("True False", Await http.GetStringAsync("/"))
+    End Function
+
+    <Fact>
+    Public Sub AnUnknownSessionCookieHasNoTwoFactorPending()
+        Dim c As New DefaultHttpContext()
+        c.Request.Headers.Cookie = "dupsid=" & Guid.NewGuid().ToString()
+        Dim session As New BelvevanUserWebSession(New BelvevanClientC(), Nothing, New HttpContextAccessor() With {.HttpContext = c})
+        Assert.False(session.TwoFactorPending)
+    End Sub
+
+    <Fact>
     Public Async Function ASecondCallOfASingleExecutionActionIsRefusedWhileTheFirstRuns() As Task
         Dim builder = WebApplication.CreateBuilder()
         builder.WebHost.UseTestServer()
