@@ -81,4 +81,65 @@ Public Class S3Tests
         Assert.Null(Await down.GetFileMetadataAsync("x.txt"))
     End Function
 
+    <Fact>
+    Public Async Function UploadsAFileOnlyWhenItDiffersFromTheOneInItsFolder() As Task
+        Dim store = Await NewStore("oficina")
+        Dim local = Path.GetTempFileName()
+        File.WriteAllText(local, "local")
+        File.SetLastWriteTimeUtc(local, DateTime.UtcNow.AddHours(-1))
+        Await store.BytesUploadAsync("copia.txt", Encoding.UTF8.GetBytes("nuevo"))
+
+        Await store.FileUploadIfIsDifferentAsync("copia.txt", local)
+
+        Assert.Equal("nuevo", Encoding.UTF8.GetString(Await store.BytesReadAsync("copia.txt")))
+    End Function
+
+    <Fact>
+    Public Async Function ASecretWithASlashAndAPlusIsKeptWhole() As Task
+        Dim bucket = "t" & Guid.NewGuid().ToString("N")
+        Dim store As New JalvitoS3ClientC("test", "se/cr+et", S3Endpoint(), bucket, "oficina")
+        store.Iniciar()
+        Await store.MinioClient.MakeBucketAsync(New Minio.DataModel.Args.MakeBucketArgs().WithBucket(bucket))
+
+        Await store.BytesUploadAsync("a.txt", Encoding.UTF8.GetBytes("a"))
+
+        Assert.Equal("se/cr+et", store.MinioClient.Config.SecretKey)
+        Assert.Equal("oficina/a.txt", (Await store.GetFileMetadataAsync("a.txt")).ObjectName)
+    End Function
+
+    Private Shared Function Unreachable() As JalvitoS3ClientC
+        Return New JalvitoS3ClientC($"test:secret@127.0.0.1:{ClosedPort()}/caido/")
+    End Function
+
+    <Fact>
+    Public Async Function ABytesUploadThatFailsIsAnError() As Task
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().BytesUploadAsync("x.txt", New Byte() {1}))
+    End Function
+
+    <Fact>
+    Public Async Function AnObjectWriteThatFailsIsAnError() As Task
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().JObjectWriteAsync("x.json", New Dictionary(Of String, String)))
+    End Function
+
+    <Fact>
+    Public Async Function AFileUploadThatFailsIsAnError() As Task
+        Dim local = Path.GetTempFileName()
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().FileUploadAsync("x.txt", local))
+    End Function
+
+    <Fact>
+    Public Async Function AStreamUploadThatFailsIsAnError() As Task
+        Dim stream As Stream = New MemoryStream(New Byte() {1})
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().StreamUploadAsync("x.txt", stream))
+    End Function
+
+    <Fact>
+    Public Async Function TheMultiClientReadsAFileFromTheNextStoreWhenTheFirstIsDown() As Task
+        Dim up = Await NewStore()
+        Await up.BytesUploadAsync("x.txt", Encoding.UTF8.GetBytes("llegó"))
+        Dim multi As New JalvitoS3MultiClientC(New List(Of JalvitoS3ClientC) From {Unreachable(), up})
+
+        Assert.Equal("llegó", Encoding.UTF8.GetString(Await multi.ReadFileAsync("x.txt")))
+    End Function
+
 End Class

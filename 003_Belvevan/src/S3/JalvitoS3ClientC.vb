@@ -162,9 +162,9 @@ Public Class JalvitoS3ClientC
         If Not Ini Then
             Dim uri = New System.Uri(mStringConnection)
             ' UserInfo carries the access key and the secret separated by ":", exactly as the
-            ' constructors put them together.
-            Dim accesKey As String = uri.UserInfo.Split(":")(0)
-            Dim secretKey As String = uri.UserInfo.Split(":")(1)
+            ' constructors put them together, each escaped so that a "/" or "+" in it stays in it.
+            Dim accesKey As String = System.Uri.UnescapeDataString(uri.UserInfo.Split(":")(0))
+            Dim secretKey As String = System.Uri.UnescapeDataString(uri.UserInfo.Split(":")(1))
             host = uri.Host
             EndPoint = uri.Host
             If uri.AbsolutePath <> "" Then
@@ -208,7 +208,7 @@ Public Class JalvitoS3ClientC
     Public Sub New(_s3Token As String, _s3Secret As String, _s3EndPoint As String, _Bucket As String, Optional _BaseDir As String = "", Optional _regionForazada As String = "")
         forzarRegion = _regionForazada
         _s3EndPoint = _s3EndPoint.Replace("https://", "").Replace("http://", "").TrimEndWith("/")
-        mStringConnection = "s3://" & _s3Token & ":" & _s3Secret & "@" & _s3EndPoint & "/" & _Bucket & "/" & _BaseDir
+        mStringConnection = "s3://" & System.Uri.EscapeDataString(_s3Token) & ":" & System.Uri.EscapeDataString(_s3Secret) & "@" & _s3EndPoint & "/" & _Bucket & "/" & _BaseDir
     End Sub
     ''' <summary>
     ''' _s3EndPoint debe ser siempre y solo el host, sin bucket ni carpetas.
@@ -347,13 +347,14 @@ Public Class JalvitoS3ClientC
     ''' <param name="data"></param>
     Public Async Function JObjectWriteAsync(Of T)(_RutaRelativas3 As String, data As T) As Task
         ' Null data is stored as a zero-byte object. JObjectReadAsync reads that back as the
-        ' default of T. Errors, including a lost connection, are logged and not thrown.
+        ' default of T. Errors, including a lost connection, are logged and thrown.
         Try
             Dim json = ""
             If Not data Is Nothing Then json = JsonSerializer.Serialize(data)
             Await BytesUploadAsync(_RutaRelativas3, Encoding.UTF8.GetBytes(json))
         Catch ex As Exception
-            Logs.Error(ex, "s3.jobject.write_failed {S3Path}", _RutaRelativas3) ' no es crítico
+            Logs.Error(ex, "s3.jobject.write_failed {S3Path}", _RutaRelativas3)
+            Throw
         End Try
     End Function
 
@@ -449,11 +450,13 @@ Public Class JalvitoS3ClientC
     Public Async Function FileUploadIfIsDifferentAsync(_RutaRelativas3 As String, ArchivoASubir As String) As Task
         Iniciar()
         If Not Connected Then Throw New Exception("No se puede descargar el archivo porque la conexión a S3 no es válida")
+        Dim rutaSinPrefijo = _RutaRelativas3
         _RutaRelativas3 = NormalizePathWithPrefix(_RutaRelativas3)
         ' A missing or empty local path uploads nothing and raises no error.
         If ArchivoASubir <> "" AndAlso IO.File.Exists(ArchivoASubir) Then
             Dim infoLocal As New IO.FileInfo(ArchivoASubir)
-            Dim folder1 = Await FileList(_RutaRelativas3, True, -1)
+            ' FileList adds the prefix itself, so it gets the path without it.
+            Dim folder1 = Await FileList(rutaSinPrefijo, True, -1)
             If folder1 IsNot Nothing AndAlso folder1.Count > 0 Then
                 Dim destino = folder1.First
                 ' changeInSize is true when the remote and local sizes are equal. The upload is
@@ -473,11 +476,12 @@ Public Class JalvitoS3ClientC
             args = args.WithBucket(BucketName).WithObject(_RutaRelativas3).WithFileName(ArchivoASubir)
             args.WithContentType(GetMimeType(ArchivoASubir))
             Try
-                ' Upload failures are logged and not thrown, so callers cannot see them.
+                ' Upload failures are logged and thrown, so callers see them.
                 Await MinioClient.PutObjectAsync(args)
                 Logs.Verbose("s3.file.uploaded {S3Path} {LocalFile}", _RutaRelativas3, ArchivoASubir)
             Catch ex As Exception
                 Logs.Error(ex, "s3.file.upload_failed {S3Path} {LocalFile}", _RutaRelativas3, ArchivoASubir)
+                Throw
             End Try
         End If
     End Function
@@ -494,6 +498,7 @@ Public Class JalvitoS3ClientC
                 Logs.Verbose("s3.file.uploaded {S3Path} {LocalFile}", _RutaRelativas3, ArchivoASubir)
             Catch ex As Exception
                 Logs.Error(ex, "s3.file.upload_failed {S3Path} {LocalFile}", _RutaRelativas3, ArchivoASubir)
+                Throw
             End Try
         End If
     End Function
@@ -503,13 +508,14 @@ Public Class JalvitoS3ClientC
         _RutaRelativas3 = NormalizePathWithPrefix(_RutaRelativas3)
         Dim args As New Minio.DataModel.Args.RemoveObjectArgs()
         ' Governance bypass lets objects under governance-mode retention be deleted. Removal
-        ' failures are logged only.
+        ' failures are logged and thrown.
         args = args.WithBucket(BucketName).WithObject(_RutaRelativas3).WithBypassGovernanceMode(True)
         Try
             Await MinioClient.RemoveObjectAsync(args)
             Logs.Verbose("s3.file.removed {S3Path}", _RutaRelativas3)
         Catch ex As Exception
             Logs.Error(ex, "s3.file.remove_failed {S3Path}", _RutaRelativas3)
+            Throw
         End Try
     End Function
 
@@ -535,10 +541,11 @@ Public Class JalvitoS3ClientC
                 Logs.Verbose("s3.bytes.uploaded {S3Path} {ByteCount}", _RutaRelativas3, contenido.LongLength)
             Catch ex As Exception
                 Logs.Error(ex, "s3.bytes.upload_failed {S3Path} {ByteCount}", _RutaRelativas3, contenido.LongLength)
+                Throw
+            Finally
+                ' The memory stream is disposed whether the upload worked or failed.
+                stream.Dispose()
             End Try
-            ' The memory stream is disposed whether the upload worked or failed, because the
-            ' failure is caught above.
-            stream.Dispose()
         End If
     End Function
 
@@ -565,6 +572,7 @@ Public Class JalvitoS3ClientC
                 Logs.Verbose("s3.stream.uploaded {S3Path} {ByteCount}", _RutaRelativas3, contenido.Length)
             Catch ex As Exception
                 Logs.Error(ex, "s3.stream.upload_failed {S3Path} {ByteCount}", _RutaRelativas3, contenido.Length)
+                Throw
             End Try
         End If
     End Function
@@ -590,6 +598,7 @@ Public Class JalvitoS3ClientC
                 Logs.Verbose("s3.stream.uploaded {S3Path} {ByteCount}", _RutaRelativas3, contenido.Length)
             Catch ex As Exception
                 Logs.Error(ex, "s3.stream.upload_failed {S3Path} {ByteCount}", _RutaRelativas3, contenido.Length)
+                Throw
             End Try
 
         End If
@@ -796,10 +805,14 @@ Public Class JalvitoS3ClientC
     ''' </summary>
     ''' <returns></returns>
     Public Async Function HealthCheckAsync() As Task(Of Boolean)
-        ' The one-byte marker is uploaded only when the check finds nothing. Upload failures are
-        ' logged and not thrown by BytesUploadAsync, so the second check decides the result.
+        ' The one-byte marker is uploaded only when the check finds nothing. An upload failure
+        ' is logged and thrown by BytesUploadAsync and passed over here, so the second check
+        ' decides the result.
         If Await FileExistAsync("HealthCheck.dat") = False Then
-            Await BytesUploadAsync("HealthCheck.dat", Text.Encoding.UTF8.GetBytes("e"))
+            Try
+                Await BytesUploadAsync("HealthCheck.dat", Text.Encoding.UTF8.GetBytes("e"))
+            Catch
+            End Try
         End If
         Return Await FileExistAsync("HealthCheck.dat")
     End Function

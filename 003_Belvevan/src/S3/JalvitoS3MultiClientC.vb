@@ -102,11 +102,15 @@ Public Class JalvitoS3MultiClientC
 
     Public Async Function ReadFileAsync(ByVal s3Path As String) As Task(Of Byte())
         For Each cliente In Clients
-            Dim bytes = Await cliente.BytesReadAsync(s3Path)
-            ' An empty or Nothing result moves on to the next client.
-            If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
-                Return bytes
-            End If
+            Try
+                Dim bytes = Await cliente.BytesReadAsync(s3Path)
+                ' An empty or Nothing result, or a failed read, moves on to the next client.
+                If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
+                    Return bytes
+                End If
+            Catch ex As Exception
+                Logs.Debug(ex, "s3.multi.read_file_failed {S3Path} {Host}", s3Path, cliente.host)
+            End Try
         Next
         Return Nothing
     End Function
