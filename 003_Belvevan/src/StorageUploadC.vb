@@ -149,14 +149,13 @@ Friend Class StorageUploadC
         ' The client is created per upload, so this long timeout applies only to this PUT.
         clienteHTTP.Timeout = TimeSpan.FromMinutes(30)
         Try
-            Await clienteHTTP.PutAsync(url, contenidoJPEG)
-        Catch ex As Exception
-
+            Dim respuesta = Await clienteHTTP.PutAsync(url, contenidoJPEG)
+            respuesta.EnsureSuccessStatusCode()
+        Finally
+            memjpeg.Close()
+            contenidoJPEG.Dispose()
+            clienteHTTP.Dispose()
         End Try
-
-        memjpeg.Close()
-        contenidoJPEG.Dispose()
-        clienteHTTP.Dispose()
     End Function
     Public Async Function Subir(bytesx() As Byte) As Task
         Await msubir(bytesx)

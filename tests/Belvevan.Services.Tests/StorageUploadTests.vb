@@ -31,4 +31,13 @@ Public Class StorageUploadTests
         Assert.False(Await store.FileExistAsync("subidas/foto.png"))
     End Function
 
+    <Fact>
+    Public Async Function ASizeItCannotPutIsAnError() As Task
+        Dim gone As New JalvitoS3ClientC($"test:secret@{S3Endpoint()}/t{Guid.NewGuid():N}/")
+        Dim urls As New Dictionary(Of ImageSizeE, List(Of String)) From {
+            {ImageSizeE.Original, New List(Of String) From {gone.SignPut("subidas/foto.png")}}}
+
+        Await Assert.ThrowsAsync(Of HttpRequestException)(Function() New StorageUploadC(urls, Guid.NewGuid(), "foto.png").Subir(New Byte() {1, 2, 3}))
+    End Function
+
 End Class
