@@ -85,7 +85,7 @@ Public Class MyAppKVClient
         End If
 
         Dim headers = defaultHeaders
-        Dim endpoint = $"{kvURL}/{key}"
+        Dim endpoint = $"{kvURL}/{Uri.EscapeDataString(key)}"
         Dim content = New StringContent(If(value, String.Empty), System.Text.Encoding.UTF8, "text/plain")
 
         Using httpClient As New HttpClient
@@ -111,7 +111,7 @@ Public Class MyAppKVClient
         ThrowIf_IsEmpty(key, "key")
 
         Dim headers = defaultHeaders
-        Dim endpoint = $"{kvURL}/{key}"
+        Dim endpoint = $"{kvURL}/{Uri.EscapeDataString(key)}"
 
         Using httpClient As New HttpClient
             For Each kvp In headers

@@ -409,7 +409,9 @@ Public Class NtfyClientC
                 request.Headers.TryAddWithoutValidation("Icon", _options.DefaultIcon)
             End If
 
-            ' Add Filename header for proper filename when attachment is delivered
+            ' Add Filename header for proper filename when attachment is delivered. A name with
+            ' letters beyond ASCII goes as a MIME encoded word ("=?UTF-8?B?...?="), which ntfy decodes.
+            If filename.Any(Function(c) AscW(c) > 127) Then filename = "=?UTF-8?B?" & Convert.ToBase64String(Encoding.UTF8.GetBytes(filename)) & "?="
             request.Headers.Add("Filename", filename)
 
             ' For file uploads with PUT, the message goes in X-Message header

@@ -85,6 +85,8 @@ Public Class VaultData
             While String.IsNullOrEmpty(defaultFilePath) OrElse Not File.Exists(defaultFilePath)
                 Console.WriteLine("Please enter the path to the default JSON file:")
                 defaultFilePath = Console.ReadLine()
+                ' Nothing means the input has ended: no path can come any more.
+                If defaultFilePath Is Nothing Then Exit While
                 If Not String.IsNullOrEmpty(defaultFilePath) AndAlso File.Exists(defaultFilePath) Then
                     Environment.SetEnvironmentVariable(environmentVariableName, defaultFilePath, EnvironmentVariableTarget.User)
                     ' vault.env_var.set
@@ -283,7 +285,7 @@ Public Class VaultData
             Dim dataDict = JsonSerializer.Deserialize(Of Dictionary(Of String, Object))(json)
             If dataDict IsNot Nothing Then
                 For Each kvp In dataDict
-                    dic.Add(kvp.Key, kvp.Value.ToString())
+                    dic(kvp.Key) = kvp.Value?.ToString()
                 Next
             End If
             totalSw.Stop()
@@ -502,6 +504,7 @@ Public Class VaultData
         While String.IsNullOrEmpty(defaultFilePath) OrElse Not File.Exists(defaultFilePath)
             Console.WriteLine("Please enter " & environmentVariableName & ":")
             defaultFilePath = Console.ReadLine()
+            If defaultFilePath Is Nothing Then Exit While
             If Not String.IsNullOrEmpty(defaultFilePath) Then
                 Environment.SetEnvironmentVariable(environmentVariableName, defaultFilePath, EnvironmentVariableTarget.User)
                 Exit While
