@@ -116,17 +116,11 @@ Public Class ApiClientTests
     End Sub
 
     <Fact>
-    Public Async Function ThePreviousPageOfTheFirstIsNotQueried() As Task
-        Dim informe As New InformeDeFacturas()
-        Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 5)
-        Await informe.ExecuteQuery_PreviousPage_Async()
-        Assert.Equal((1, 5), (informe.CurrentPage, informe.Rows.Count))
-    End Function
-
-    <Fact>
-    Public Async Function TheNextPageOfTheLastIsNotQueried() As Task
+    Public Async Function PagingPastTheFirstOrTheLastPageIsNotQueried() As Task
         Dim informe As New InformeDeFacturas()
         Await informe.ExecuteQueryAsync(Api.Client(), New BelvevanUserSessionDTO(), 1, 20)
+        Await informe.ExecuteQuery_PreviousPage_Async()
+        Assert.Equal((1, 12), (informe.CurrentPage, informe.Rows.Count))
         Await informe.ExecuteQuery_NextPage_Async()
         Assert.Equal((1, 12), (informe.CurrentPage, informe.Rows.Count))
     End Function

@@ -155,15 +155,10 @@ Public Class RepliesTests
     End Sub
 
     <Fact>
-    Public Sub ADateTimeReadAndWrittenBackThroughTheNullableValueKeepsIt()
+    Public Sub ADateTimeReadAndWrittenBackKeepsIt()
         Dim alta = New VirtualFormDTO(JsonDocument.Parse(Form("Ana", False)).RootElement, "Europe/Madrid").FindValueByToken("c2")
         alta.Value_DateTimeNullable = alta.Value_DateTimeNullable
         Assert.Equal("2024-07-01 10:00:00", alta.Value)
-    End Sub
-
-    <Fact>
-    Public Sub ADateTimeReadAndWrittenBackThroughTheValueKeepsIt()
-        Dim alta = New VirtualFormDTO(JsonDocument.Parse(Form("Ana", False)).RootElement, "Europe/Madrid").FindValueByToken("c2")
         alta.Value_DateTime = alta.Value_DateTime
         Assert.Equal("2024-07-01 10:00:00", alta.Value)
     End Sub
