@@ -112,24 +112,12 @@ Public Class S3Tests
     End Function
 
     <Fact>
-    Public Async Function ABytesUploadThatFailsIsAnError() As Task
-        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().BytesUploadAsync("x.txt", New Byte() {1}))
-    End Function
-
-    <Fact>
-    Public Async Function AnObjectWriteThatFailsIsAnError() As Task
-        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().JObjectWriteAsync("x.json", New Dictionary(Of String, String)))
-    End Function
-
-    <Fact>
-    Public Async Function AFileUploadThatFailsIsAnError() As Task
+    Public Async Function AnUploadThatFailsIsAnError() As Task
         Dim local = Path.GetTempFileName()
-        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().FileUploadAsync("x.txt", local))
-    End Function
-
-    <Fact>
-    Public Async Function AStreamUploadThatFailsIsAnError() As Task
         Dim stream As Stream = New MemoryStream(New Byte() {1})
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().BytesUploadAsync("x.txt", New Byte() {1}))
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().JObjectWriteAsync("x.json", New Dictionary(Of String, String)))
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().FileUploadAsync("x.txt", local))
         Await Assert.ThrowsAnyAsync(Of Exception)(Function() Unreachable().StreamUploadAsync("x.txt", stream))
     End Function
 
