@@ -18,7 +18,7 @@ Public Module Engine
 
     Private ReadOnly Http As New HttpClient()
 
-    '--- L-024: tiempo máximo que cualquier descarga puede quedarse sin
+    '--- Tiempo máximo que cualquier descarga puede quedarse sin
     ' recibir ni un solo byte. Renueva el temporizador en cada chunk: sólo
     ' cortamos la conexión cuando el servidor lleva este tiempo sin dar nada.
     Private ReadOnly StallTimeout As TimeSpan = TimeSpan.FromSeconds(60)
