@@ -281,14 +281,14 @@ Public Module Engine
             For Each archivo In pendientes
                 If ct.IsCancellationRequested Then Return New ResultadoDescarga With {.Estado = EstadoDescarga.Cancelada}
                 contador += 1
-                Dim bytesDeEsteCount As Long
-                bytesDeEsteCount = Await DescargarArchivoAsync(baseUrl, dirVersion, archivo, contador, pendientes.Count, bytesAcumulados, progreso, ct)
-                If bytesDeEsteCount < 0 Then
+                Dim bytesArchivo As Long
+                bytesArchivo = Await DescargarArchivoAsync(baseUrl, dirVersion, archivo, contador, pendientes.Count, bytesAcumulados, progreso, ct)
+                If bytesArchivo < 0 Then
                     '--- Se agotaron todos los reintentos del archivo
                     If ct.IsCancellationRequested Then Return New ResultadoDescarga With {.Estado = EstadoDescarga.Cancelada}
                     fallidos += 1
                 Else
-                    bytesAcumulados += bytesDeEsteCount
+                    bytesAcumulados += bytesArchivo
                 End If
             Next
 
@@ -330,16 +330,16 @@ Public Module Engine
                         Dim recibidos As Long = 0
 
                         Using crono As New CancellationTokenSource(StallTimeout)
-                            Using oct = CancellationTokenSource.CreateLinkedTokenSource(crono.Token, ct)
-                                Using flujo = Await resp.Content.ReadAsStreamAsync(oct.Token)
+                            Using enlazado = CancellationTokenSource.CreateLinkedTokenSource(crono.Token, ct)
+                                Using flujo = Await resp.Content.ReadAsStreamAsync(enlazado.Token)
                                     Using salida = File.Create(tmp)
                                         Dim buffer(81919) As Byte
                                         Dim leidos As Integer
                                         Dim ultimoInforme As Long = 0
                                         Do
-                                            leidos = Await flujo.ReadAsync(buffer.AsMemory(0, buffer.Length), oct.Token)
+                                            leidos = Await flujo.ReadAsync(buffer.AsMemory(0, buffer.Length), enlazado.Token)
                                             If leidos <= 0 Then Exit Do
-                                            Await salida.WriteAsync(buffer.AsMemory(0, leidos), oct.Token)
+                                            Await salida.WriteAsync(buffer.AsMemory(0, leidos), enlazado.Token)
 
                                             '--- Renueva el temporizador de bloqueo: el servidor
                                             ' está mandando, así que no se corta la conexión.
