@@ -72,8 +72,7 @@ Public Module SelfInstall
 				Try
 					File.Copy(procesoActual, canonico, True)
 					Log.Information("Self-installed by copy {from} -> {to}", procesoActual, canonico)
-					Dim ok As Boolean = File.Exists(canonico) AndAlso IsLikelyBundle(canonico)
-					instalado = ok
+					instalado = File.Exists(canonico) AndAlso IsLikelyBundle(canonico)
 				Catch ex As Exception
 					Log.Warning(ex, "Copy to {to} failed, falling back to CDN.", canonico)
 				End Try
@@ -83,8 +82,7 @@ Public Module SelfInstall
 				Try
 					Await DownloadFromCdnAsync(settings, canonico, progreso)
 					Log.Information("Self-installed by CDN download -> {to}", canonico)
-					Dim ok As Boolean = File.Exists(canonico) AndAlso IsLikelyBundle(canonico)
-					instalado = ok
+					instalado = File.Exists(canonico) AndAlso IsLikelyBundle(canonico)
 				Catch ex As Exception
 					Log.Error(ex, "CDN download for self-install failed.")
 				End Try
