@@ -281,8 +281,7 @@ Public Module Engine
             For Each archivo In pendientes
                 If ct.IsCancellationRequested Then Return New ResultadoDescarga With {.Estado = EstadoDescarga.Cancelada}
                 contador += 1
-                Dim bytesArchivo As Long
-                bytesArchivo = Await DescargarArchivoAsync(baseUrl, dirVersion, archivo, contador, pendientes.Count, bytesAcumulados, progreso, ct)
+                Dim bytesArchivo As Long = Await DescargarArchivoAsync(baseUrl, dirVersion, archivo, contador, pendientes.Count, bytesAcumulados, progreso, ct)
                 If bytesArchivo < 0 Then
                     '--- Se agotaron todos los reintentos del archivo
                     If ct.IsCancellationRequested Then Return New ResultadoDescarga With {.Estado = EstadoDescarga.Cancelada}
