@@ -47,7 +47,7 @@ Public Module MainModule
 
             Dim items As New List(Of ConsoleUI.MenuItem)
             For Each lic In known
-                Dim text = lic.Serie & "  " & ChrW(27) & "[90m" & lic.Label & ChrW(27) & "[0m"
+                Dim text = lic.Serie & "  " & ConsoleUI.FgGray & lic.Label & ConsoleUI.Reset
                 Dim note As String = Nothing
                 If current IsNot Nothing AndAlso String.Equals(lic.Serie, current.Serie, StringComparison.OrdinalIgnoreCase) Then note = "(la última que abriste)"
                 items.Add(New ConsoleUI.MenuItem(text, note))
@@ -317,8 +317,8 @@ Public Module MainModule
             '' Crea la carpeta de trabajo de la licencia por si no existe.
             Directory.CreateDirectory(workdir)
             Logger.Information("Starting Belvevan v{version} for {lic}", version, license)
-            ConsoleUI.Info($"Programa:  {ChrW(27)}[90m{belvevanExe}{ChrW(27)}[0m")
-            ConsoleUI.Info($"Carpeta:   {ChrW(27)}[90m{workdir}{ChrW(27)}[0m")
+            ConsoleUI.Info($"Programa:  {ConsoleUI.FgGray}{belvevanExe}{ConsoleUI.Reset}")
+            ConsoleUI.Info($"Carpeta:   {ConsoleUI.FgGray}{workdir}{ConsoleUI.Reset}")
             Dim psi As New ProcessStartInfo(belvevanExe) With {.UseShellExecute = False, .WorkingDirectory = workdir}
             '' Si la licencia define una dirección alternativa para la parte TCP, se le pasa al
             '' cliente vía variable de entorno (BELVEVAN_TCP_DIR).
@@ -326,7 +326,7 @@ Public Module MainModule
             If tcpLicense IsNot Nothing AndAlso tcpLicense.TcpDir.IsNotEmpty() Then
                 psi.EnvironmentVariables("BELVEVAN_TCP_DIR") = tcpLicense.TcpDir
                 If tcpLicense.TcpPass.IsNotEmpty() Then psi.EnvironmentVariables("BELVEVAN_TCP_PASS") = tcpLicense.TcpPass
-                ConsoleUI.Info($"Servidor:  {ChrW(27)}[90m{tcpLicense.TcpDir}{ChrW(27)}[0m")
+                ConsoleUI.Info($"Servidor:  {ConsoleUI.FgGray}{tcpLicense.TcpDir}{ConsoleUI.Reset}")
             End If
             '' Separador antes de los logs de Belvevan.
             Console.WriteLine()
@@ -381,7 +381,7 @@ Public Module MainModule
         Dim license = initialLicense
         Do
             ConsoleUI.Section("LICENCIA")
-            ConsoleUI.Info($"Licencia actual: {ConsoleUI.FgBrandCyan}{license}{ChrW(27)}[0m")
+            ConsoleUI.Info($"Licencia actual: {ConsoleUI.FgBrandCyan}{license}{ConsoleUI.Reset}")
             Dim version As String = Nothing
             Using spinner As ConsoleUI.SpinnerScope = ConsoleUI.Spinner("Comprobando si hay actualizaciones...")
                 version = Await GetVersionAsync(license, settings)
@@ -390,7 +390,7 @@ Public Module MainModule
                 ElseIf version.IsEmpty() Then
                     spinner.Fail("No se ha podido contactar con el servidor")
                 Else
-                    spinner.Done($"Versión disponible: {ConsoleUI.FgBrandCyan}{version}{ChrW(27)}[0m")
+                    spinner.Done($"Versión disponible: {ConsoleUI.FgBrandCyan}{version}{ConsoleUI.Reset}")
                 End If
             End Using
 

@@ -185,7 +185,7 @@ Public Module SelfUpdate
                 If latest Is Nothing OrElse latest <= ownVersion Then
                     Return False
                 End If
-                spinner.Done($"Nueva versión disponible: v{ownVersion} {ChrW(27) & "[90m"}→{ConsoleUI.Reset} {ConsoleUI.FgBrandCyan}v{latest}{ConsoleUI.Reset}")
+                spinner.Done($"Nueva versión disponible: v{ownVersion} {ConsoleUI.FgGray}→{ConsoleUI.Reset} {ConsoleUI.FgBrandCyan}v{latest}{ConsoleUI.Reset}")
             End Using
 
             Log.Information("Launcher update available: {current} -> {latest}", ownVersion, latest)
