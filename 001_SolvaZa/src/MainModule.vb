@@ -209,7 +209,7 @@ Public Module MainModule
         If Not versionUrl.EndsWith("/") Then versionUrl = $"{versionUrl}/"
         Dim url = $"{versionUrl}?lic={license.ToURL()}"
         Try
-            Return Await CType(Utils.CreateRetryPolicy(Logger, "GetVersion"), AsyncPolicy).ExecuteAsync(Of String)(
+            Return Await Utils.CreateRetryPolicy(Logger, "GetVersion").ExecuteAsync(Of String)(
                 Async Function()
                     Logger.Information("Requesting version from: {url}", url)
                     Dim response = Await Http.GetAsync(url)
@@ -235,7 +235,7 @@ Public Module MainModule
         Dim files As List(Of String) = Nothing
         Using spinner As ConsoleUI.SpinnerScope = ConsoleUI.Spinner("Consultando qué hay que descargar...")
             Try
-                files = Await CType(Utils.CreateRetryPolicy(Logger, "FileListFetch"), AsyncPolicy).ExecuteAsync(Of List(Of String))(
+                files = Await Utils.CreateRetryPolicy(Logger, "FileListFetch").ExecuteAsync(Of List(Of String))(
                     Async Function()
                         Dim response = Await Http.GetAsync($"{cdnUrl}archivos.json")
                         response.EnsureSuccessStatusCode()
@@ -285,7 +285,7 @@ Public Module MainModule
             If Not IsInsideFolder(directory, destination) Then
                 Throw New IOException($"Invalid file name: {fileName}.")
             End If
-            Await CType(Utils.CreateRetryPolicy(Logger, $"Download:{fileName}"), AsyncPolicy).ExecuteAsync(
+            Await Utils.CreateRetryPolicy(Logger, $"Download:{fileName}").ExecuteAsync(
                 Async Function()
                     Dim response = Await Http.GetAsync(remote)
                     response.EnsureSuccessStatusCode()
