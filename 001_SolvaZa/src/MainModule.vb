@@ -216,8 +216,7 @@ Public Module MainModule
                     '' Token especial: el servidor responde 404 cuando no reconoce la licencia.
                     If response.StatusCode = Net.HttpStatusCode.NotFound Then Return "notfound"
                     response.EnsureSuccessStatusCode()
-                    Dim raw = Await response.Content.ReadAsStringAsync()
-                    Return raw.Trim()
+                    Return (Await response.Content.ReadAsStringAsync()).Trim()
                 End Function)
         Catch ex As Exception
             Logger.Error(ex, "Error retrieving version.")

@@ -114,8 +114,7 @@ Public Module SelfUpdate
                 req.Headers.Pragma.ParseAdd("no-cache")
                 Using resp = Await Http.SendAsync(req)
                     statusCode = resp.StatusCode
-                    Dim t = Await resp.Content.ReadAsStringAsync()
-                    versionText = t.Trim()
+                    versionText = (Await resp.Content.ReadAsStringAsync()).Trim()
                 End Using
             End Using
             sw.Stop()
