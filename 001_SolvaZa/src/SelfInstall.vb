@@ -52,9 +52,9 @@ Public Module SelfInstall
         If PathsEqual(current, canonical) Then Return False
 
         ' Caso normal: ya hay un canónico instalado por una corrida previa.
-        Dim hasInstallMarker As Boolean = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
+        Dim isInstalled As Boolean = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
 
-        If Not hasInstallMarker Then
+        If Not isInstalled Then
             ' Garantiza que el directorio existe incluso si llegamos por las ramas
             ' inferiores.
             Try : Directory.CreateDirectory(Path.GetDirectoryName(canonical)) : Catch : End Try
@@ -64,25 +64,25 @@ Public Module SelfInstall
                 Try
                     File.Copy(current, canonical, overwrite:=True)
                     Log.Information("Self-installed by copy {from} -> {to}", current, canonical)
-                    hasInstallMarker = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
+                    isInstalled = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
                 Catch ex As Exception
                     Log.Warning(ex, "Copy to {to} failed, falling back to CDN.", canonical)
                 End Try
             End If
 
             ' Opción B: la copia local no es un bundle → descargarlo.
-            If Not hasInstallMarker Then
+            If Not isInstalled Then
                 Try
                     Await DownloadFromCdnAsync(settings, canonical)
                     Log.Information("Self-installed by CDN download -> {to}", canonical)
-                    hasInstallMarker = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
+                    isInstalled = File.Exists(canonical) AndAlso IsLikelyBundle(canonical)
                 Catch ex As Exception
                     Log.Error(ex, "CDN download for self-install failed.")
                 End Try
             End If
         End If
 
-        If Not hasInstallMarker Then Return False
+        If Not isInstalled Then Return False
 
         ' Re-launch from the installed copy and exit.
         Try
