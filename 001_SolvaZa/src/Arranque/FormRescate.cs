@@ -113,10 +113,10 @@ public sealed class FormRescate : Form
 
     private async Task AbrirBelvevanAsync()
     {
-        // An empty path means nothing has been downloaded yet, so there is nothing to launch
+        // An empty version means nothing has been downloaded yet, so there is nothing to launch
         // directly.
-        var versionPath = Engine.UltimaVersionLocal();
-        if (string.IsNullOrEmpty(versionPath))
+        var version = Engine.UltimaVersionLocal();
+        if (string.IsNullOrEmpty(version))
         {
             MessageBox.Show(this,
                 "Todavía no hay ninguna versión de Belvevan descargada en este equipo.",
@@ -144,7 +144,7 @@ public sealed class FormRescate : Form
             return;
         }
 
-        var resultado = await Engine.ArrancarBelvevanAsync(versionPath, serie);
+        var resultado = await Engine.ArrancarBelvevanAsync(version, serie);
 
         // Only a successful launch closes this window; a process that exits at once or fails to
         // start leaves it open so the user can try something else.

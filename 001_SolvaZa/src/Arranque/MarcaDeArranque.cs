@@ -55,8 +55,8 @@ public static class MarcaDeArranque
             // than ten minutes is discarded.
             if (contenido.Length == 2
                 && DateTime.TryParse(contenido[1], null,
-                        System.Globalization.DateTimeStyles.RoundtripKind, out var dónde)
-                && DateTime.UtcNow - dónde > TimeSpan.FromMinutes(10))
+                        System.Globalization.DateTimeStyles.RoundtripKind, out var cuando)
+                && DateTime.UtcNow - cuando > TimeSpan.FromMinutes(10))
             {
                 Quitar();
                 return false;

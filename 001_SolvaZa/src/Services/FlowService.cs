@@ -197,13 +197,13 @@ public class LauncherFlowService : IDisposable
 
         if (!descarga.Correcta)
         {
-            string de = descarga.Estado == EstadoDescarga.SinLista
+            string detalle = descarga.Estado == EstadoDescarga.SinLista
                 ? "No se ha podido saber qué archivos hacen falta."
                 : $"Faltan {descarga.Fallidos} de {descarga.Total} archivos.";
 
             // A partial download is never launched; every failure ends in this notice with a retry
             // that repeats the full check.
-            MostrarAviso("La descarga no se ha completado", $"{de} No se abre Belvevan con una descarga a medias: arrancaría roto.",
+            MostrarAviso("La descarga no se ha completado", $"{detalle} No se abre Belvevan con una descarga a medias: arrancaría roto.",
                 "cloud_off", true,
                 new AccionAviso("Reintentar", () => AbrirAsync(license), true),
                 new AccionAviso("Ver mis licencias", () => { Go(ScreenE.Licenses); return Task.CompletedTask; }));
