@@ -217,7 +217,7 @@ public class Licenses : FlowComponent
             // Virtualize only renders the rows that are visible. ItemSize of 30 is its estimate of
             // each row's height in pixels, used to place rows that have not been rendered yet.
             builder.OpenComponent<Virtualize<LicenseDTO>>(105);
-            builder.AddAttribute(106, nameof(Virtualize<LicenseDTO>.Items), (ICollection<LicenseDTO>)Filtradas);
+            builder.AddAttribute(106, nameof(Virtualize<LicenseDTO>.Items), Filtradas);
             builder.AddAttribute(107, nameof(Virtualize<LicenseDTO>.ItemSize), 30f);
             builder.AddAttribute(108, nameof(Virtualize<LicenseDTO>.ChildContent), (RenderFragment<LicenseDTO>)Fila);
             builder.CloseComponent();
