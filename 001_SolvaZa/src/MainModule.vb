@@ -352,8 +352,7 @@ Public Module MainModule
         Await ConsoleUI.WriteLogoAsync()
 
         '' La comprobación de actualizaciones del launcher va antes que cualquier comando.
-        Dim updating = Await SelfUpdate.TryUpdateAsync(settings, args)
-        If updating Then Return
+        If Await SelfUpdate.TryUpdateAsync(settings, args) Then Return
 
         RegisterInPath()
         RegisterDlAlias()

@@ -154,8 +154,7 @@ Public Module SelfUpdate
         Else
             ConsoleUI.Warn($"Hay una version mas reciente: {ownVersion} -> {latest}")
             If ConsoleUI.Confirm("Actualizar ahora?") Then
-                Dim ok = Await SelfUpdate.TryUpdateAsync(settings, New String() {})
-                If ok Then
+                If Await SelfUpdate.TryUpdateAsync(settings, New String() {}) Then
                     ConsoleUI.Success("Actualizacion iniciada, el launcher se reiniciara en unos segundos")
                 Else
                     ConsoleUI.Danger("No se ha podido iniciar la actualizacion")
