@@ -47,7 +47,7 @@ Public Module MainModule
 
             Dim items As New List(Of ConsoleUI.MenuItem)
             For Each lic In known
-                Dim text = lic.Serie & "  " & ChrW(27) & "[90m" & lic.Label & ChrW(27) & "[0m"
+                Dim text = lic.Serie & "  " & ConsoleUI.FgGray & lic.Label & ConsoleUI.Reset
                 Dim note As String = Nothing
                 If current IsNot Nothing AndAlso String.Equals(lic.Serie, current.Serie, StringComparison.OrdinalIgnoreCase) Then note = "(la última que abriste)"
                 items.Add(New ConsoleUI.MenuItem(text, note))
@@ -209,15 +209,14 @@ Public Module MainModule
         If Not versionUrl.EndsWith("/") Then versionUrl = $"{versionUrl}/"
         Dim url = $"{versionUrl}?lic={license.ToURL()}"
         Try
-            Return Await CType(Utils.CreateRetryPolicy(Logger, "GetVersion"), AsyncPolicy).ExecuteAsync(Of String)(
+            Return Await Utils.CreateRetryPolicy(Logger, "GetVersion").ExecuteAsync(Of String)(
                 Async Function()
                     Logger.Information("Requesting version from: {url}", url)
                     Dim response = Await Http.GetAsync(url)
                     '' Token especial: el servidor responde 404 cuando no reconoce la licencia.
                     If response.StatusCode = Net.HttpStatusCode.NotFound Then Return "notfound"
                     response.EnsureSuccessStatusCode()
-                    Dim raw = Await response.Content.ReadAsStringAsync()
-                    Return raw.Trim()
+                    Return (Await response.Content.ReadAsStringAsync()).Trim()
                 End Function)
         Catch ex As Exception
             Logger.Error(ex, "Error retrieving version.")
@@ -235,7 +234,7 @@ Public Module MainModule
         Dim files As List(Of String) = Nothing
         Using spinner As ConsoleUI.SpinnerScope = ConsoleUI.Spinner("Consultando qué hay que descargar...")
             Try
-                files = Await CType(Utils.CreateRetryPolicy(Logger, "FileListFetch"), AsyncPolicy).ExecuteAsync(Of List(Of String))(
+                files = Await Utils.CreateRetryPolicy(Logger, "FileListFetch").ExecuteAsync(Of List(Of String))(
                     Async Function()
                         Dim response = Await Http.GetAsync($"{cdnUrl}archivos.json")
                         response.EnsureSuccessStatusCode()
@@ -285,7 +284,7 @@ Public Module MainModule
             If Not IsInsideFolder(directory, destination) Then
                 Throw New IOException($"Invalid file name: {fileName}.")
             End If
-            Await CType(Utils.CreateRetryPolicy(Logger, $"Download:{fileName}"), AsyncPolicy).ExecuteAsync(
+            Await Utils.CreateRetryPolicy(Logger, $"Download:{fileName}").ExecuteAsync(
                 Async Function()
                     Dim response = Await Http.GetAsync(remote)
                     response.EnsureSuccessStatusCode()
@@ -317,8 +316,8 @@ Public Module MainModule
             '' Crea la carpeta de trabajo de la licencia por si no existe.
             Directory.CreateDirectory(workdir)
             Logger.Information("Starting Belvevan v{version} for {lic}", version, license)
-            ConsoleUI.Info($"Programa:  {ChrW(27)}[90m{belvevanExe}{ChrW(27)}[0m")
-            ConsoleUI.Info($"Carpeta:   {ChrW(27)}[90m{workdir}{ChrW(27)}[0m")
+            ConsoleUI.Info($"Programa:  {ConsoleUI.FgGray}{belvevanExe}{ConsoleUI.Reset}")
+            ConsoleUI.Info($"Carpeta:   {ConsoleUI.FgGray}{workdir}{ConsoleUI.Reset}")
             Dim psi As New ProcessStartInfo(belvevanExe) With {.UseShellExecute = False, .WorkingDirectory = workdir}
             '' Si la licencia define una dirección alternativa para la parte TCP, se le pasa al
             '' cliente vía variable de entorno (BELVEVAN_TCP_DIR).
@@ -326,7 +325,7 @@ Public Module MainModule
             If tcpLicense IsNot Nothing AndAlso tcpLicense.TcpDir.IsNotEmpty() Then
                 psi.EnvironmentVariables("BELVEVAN_TCP_DIR") = tcpLicense.TcpDir
                 If tcpLicense.TcpPass.IsNotEmpty() Then psi.EnvironmentVariables("BELVEVAN_TCP_PASS") = tcpLicense.TcpPass
-                ConsoleUI.Info($"Servidor:  {ChrW(27)}[90m{tcpLicense.TcpDir}{ChrW(27)}[0m")
+                ConsoleUI.Info($"Servidor:  {ConsoleUI.FgGray}{tcpLicense.TcpDir}{ConsoleUI.Reset}")
             End If
             '' Separador antes de los logs de Belvevan.
             Console.WriteLine()
@@ -353,8 +352,7 @@ Public Module MainModule
         Await ConsoleUI.WriteLogoAsync()
 
         '' La comprobación de actualizaciones del launcher va antes que cualquier comando.
-        Dim updating = Await SelfUpdate.TryUpdateAsync(settings, args)
-        If updating Then Return
+        If Await SelfUpdate.TryUpdateAsync(settings, args) Then Return
 
         RegisterInPath()
         RegisterDlAlias()
@@ -381,7 +379,7 @@ Public Module MainModule
         Dim license = initialLicense
         Do
             ConsoleUI.Section("LICENCIA")
-            ConsoleUI.Info($"Licencia actual: {ConsoleUI.FgBrandCyan}{license}{ChrW(27)}[0m")
+            ConsoleUI.Info($"Licencia actual: {ConsoleUI.FgBrandCyan}{license}{ConsoleUI.Reset}")
             Dim version As String = Nothing
             Using spinner As ConsoleUI.SpinnerScope = ConsoleUI.Spinner("Comprobando si hay actualizaciones...")
                 version = Await GetVersionAsync(license, settings)
@@ -390,7 +388,7 @@ Public Module MainModule
                 ElseIf version.IsEmpty() Then
                     spinner.Fail("No se ha podido contactar con el servidor")
                 Else
-                    spinner.Done($"Versión disponible: {ConsoleUI.FgBrandCyan}{version}{ChrW(27)}[0m")
+                    spinner.Done($"Versión disponible: {ConsoleUI.FgBrandCyan}{version}{ConsoleUI.Reset}")
                 End If
             End Using
 

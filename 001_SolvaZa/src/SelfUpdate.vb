@@ -114,8 +114,7 @@ Public Module SelfUpdate
                 req.Headers.Pragma.ParseAdd("no-cache")
                 Using resp = Await Http.SendAsync(req)
                     statusCode = resp.StatusCode
-                    Dim t = Await resp.Content.ReadAsStringAsync()
-                    versionText = t.Trim()
+                    versionText = (Await resp.Content.ReadAsStringAsync()).Trim()
                 End Using
             End Using
             sw.Stop()
@@ -155,8 +154,7 @@ Public Module SelfUpdate
         Else
             ConsoleUI.Warn($"Hay una version mas reciente: {ownVersion} -> {latest}")
             If ConsoleUI.Confirm("Actualizar ahora?") Then
-                Dim ok = Await SelfUpdate.TryUpdateAsync(settings, New String() {})
-                If ok Then
+                If Await SelfUpdate.TryUpdateAsync(settings, New String() {}) Then
                     ConsoleUI.Success("Actualizacion iniciada, el launcher se reiniciara en unos segundos")
                 Else
                     ConsoleUI.Danger("No se ha podido iniciar la actualizacion")
@@ -185,7 +183,7 @@ Public Module SelfUpdate
                 If latest Is Nothing OrElse latest <= ownVersion Then
                     Return False
                 End If
-                spinner.Done($"Nueva versión disponible: v{ownVersion} {ChrW(27) & "[90m"}→{ConsoleUI.Reset} {ConsoleUI.FgBrandCyan}v{latest}{ConsoleUI.Reset}")
+                spinner.Done($"Nueva versión disponible: v{ownVersion} {ConsoleUI.FgGray}→{ConsoleUI.Reset} {ConsoleUI.FgBrandCyan}v{latest}{ConsoleUI.Reset}")
             End Using
 
             Log.Information("Launcher update available: {current} -> {latest}", ownVersion, latest)
