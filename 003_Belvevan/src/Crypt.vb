@@ -15,7 +15,7 @@ Public Class Crypt
 	Private Shared saltStringBytes As Byte() = GenerateRandomEntropy(128)
 	Private Const Keysize As Integer = 128
 	Private Const DerivationIterations As Integer = 1000
-	Private Shared xAesManaged As Aes = System.Security.Cryptography.Aes.Create()
+	Private Shared sharedAes As Aes = System.Security.Cryptography.Aes.Create()
 	''' <summary>
 	''' Skips repeating PBKDF2 for a passphrase already seen. Access must stay inside SyncLock.
 	''' </summary>
@@ -36,7 +36,7 @@ Public Class Crypt
 			cachedKey = value
 		End SyncLock
 		Dim key As Byte() = cachedKey
-		Dim lAesManaged As Aes = xAesManaged
+		Dim lAesManaged As Aes = sharedAes
 		Dim iv As Byte() = GenerateRandomEntropy(128)
 		Using cryptoTransform As ICryptoTransform = lAesManaged.CreateEncryptor(key, iv)
 			Using memoryStream As New MemoryStream()
