@@ -23,22 +23,18 @@ Public Class Crypt
 
 	Public Shared Function Encrypt(ByVal plainText As String, ByVal passPhrase As String) As String
 		Dim plainTextBytes As Byte() = Encoding.UTF8.GetBytes(plainText)
-		Dim cachedKey As Byte()
+		Dim key As Byte()
 		SyncLock keyCache
-			Dim value As Byte()
 			If keyCache.ContainsKey(passPhrase) Then
-				value = keyCache(passPhrase)
+				key = keyCache(passPhrase)
 			Else
-				value = Rfc2898DeriveBytes.Pbkdf2(passPhrase, saltStringBytes, DerivationIterations, _
+				key = Rfc2898DeriveBytes.Pbkdf2(passPhrase, saltStringBytes, DerivationIterations, _
 						HashAlgorithmName.SHA512, 16)
-				keyCache.Add(passPhrase, value)
+				keyCache.Add(passPhrase, key)
 			End If
-			cachedKey = value
 		End SyncLock
-		Dim key As Byte() = cachedKey
-		Dim lAesManaged As Aes = sharedAes
 		Dim iv As Byte() = GenerateRandomEntropy(128)
-		Using cryptoTransform As ICryptoTransform = lAesManaged.CreateEncryptor(key, iv)
+		Using cryptoTransform As ICryptoTransform = sharedAes.CreateEncryptor(key, iv)
 			Using memoryStream As New MemoryStream()
 				Using cryptoStream As New CryptoStream(memoryStream, cryptoTransform, CryptoStreamMode.Write)
 					cryptoStream.Write(plainTextBytes, 0, plainTextBytes.Length)
