@@ -12,7 +12,7 @@ Public Class Crypt
 	''' 128 bits gives 16 bytes, created once per process. Every Encrypt in the process reuses this
 	''' salt, which is why the cache can be keyed by passphrase alone.
 	''' </summary>
-	Private Shared saltStringBytes As Byte() = GenerateRandomEntropy(128)
+	Private Shared saltStringBytes As Byte() = GenerateRandomEntropy(Keysize)
 	Private Const Keysize As Integer = 128
 	Private Const DerivationIterations As Integer = 1000
 	Private Shared sharedAes As Aes = System.Security.Cryptography.Aes.Create()
@@ -33,7 +33,7 @@ Public Class Crypt
 				keyCache.Add(passPhrase, key)
 			End If
 		End SyncLock
-		Dim iv As Byte() = GenerateRandomEntropy(128)
+		Dim iv As Byte() = GenerateRandomEntropy(Keysize)
 		Using cryptoTransform As ICryptoTransform = sharedAes.CreateEncryptor(key, iv)
 			Using memoryStream As New MemoryStream()
 				Using cryptoStream As New CryptoStream(memoryStream, cryptoTransform, CryptoStreamMode.Write)
