@@ -125,15 +125,15 @@ Friend Class StorageUploadC
         Await Subir(bytes)
     End Function
 
-    Private Async Function msubir(bytesx() As Byte) As Task
-        Dim images As Dictionary(Of ImageSizeE, Byte()) = CalcularTamanos(bytesx)
+    Private Async Function SubirTamanos(bytes() As Byte) As Task
+        Dim images As Dictionary(Of ImageSizeE, Byte()) = CalcularTamanos(bytes)
         Dim tareasSubida As New List(Of Task)()
         For Each kvp In images
-            Dim lurls = Me.URLsFirmadas.GetM(kvp.Key)
-            If Not lurls.IsEmpty() Then
+            Dim urls = Me.URLsFirmadas.GetM(kvp.Key)
+            If Not urls.IsEmpty() Then
                 ' One size may go to several URLs. All PUTs start before the first await, so they
                 ' run concurrently.
-                For Each url In lurls
+                For Each url In urls
                     tareasSubida.Add(SubirArchivoAURLFirmada(url, kvp.Value))
                 Next
             End If
@@ -157,7 +157,7 @@ Friend Class StorageUploadC
             clienteHTTP.Dispose()
         End Try
     End Function
-    Public Async Function Subir(bytesx() As Byte) As Task
-        Await msubir(bytesx)
+    Public Async Function Subir(bytes() As Byte) As Task
+        Await SubirTamanos(bytes)
     End Function
 End Class
