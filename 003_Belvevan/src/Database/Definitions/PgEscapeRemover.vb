@@ -85,25 +85,25 @@ Namespace Database.Definitions
             ' Without any double backslash, each two-character escape is replaced directly, so the
             ' order of the replacements does not matter.
             If _Output(i).IndexOf("\b") <> -1 Then
-              _Output(i) = _Output(i).Replace("\b", Belvevan.Database.Definitions.PgEscapeRemover.strb)
+              _Output(i) = _Output(i).Replace("\b", PgEscapeRemover.strb)
             End If
             'Formfeed character
             If _Output(i).IndexOf("\f") <> -1 Then
-              _Output(i) = _Output(i).Replace("\f", Belvevan.Database.Definitions.PgEscapeRemover.strf)
+              _Output(i) = _Output(i).Replace("\f", PgEscapeRemover.strf)
             End If
             'Saltos de linea
             If _Output(i).IndexOf("\n") <> -1 Then
-              _Output(i) = _Output(i).Replace("\n", Belvevan.Database.Definitions.PgEscapeRemover.strn)
+              _Output(i) = _Output(i).Replace("\n", PgEscapeRemover.strn)
             End If
             If _Output(i).IndexOf("\r") <> -1 Then
-              _Output(i) = _Output(i).Replace("\r", Belvevan.Database.Definitions.PgEscapeRemover.strr)
+              _Output(i) = _Output(i).Replace("\r", PgEscapeRemover.strr)
             End If
             'TABS
             If _Output(i).IndexOf("\t") <> -1 Then
-              _Output(i) = _Output(i).Replace("\t", Belvevan.Database.Definitions.PgEscapeRemover.strt)
+              _Output(i) = _Output(i).Replace("\t", PgEscapeRemover.strt)
             End If
             If _Output(i).IndexOf("\v") <> -1 Then
-              _Output(i) = _Output(i).Replace("\v", Belvevan.Database.Definitions.PgEscapeRemover.strv)
+              _Output(i) = _Output(i).Replace("\v", PgEscapeRemover.strv)
             End If
           Else 'Tiene doble barra : Caso 2
             ' Set after a backslash. A second backslash writes one literal backslash and clears
