@@ -38,7 +38,7 @@ Namespace Database.Definitions
     Friend Sub Process()
       'Inicializamos el OutputList
       Me.OutputList = Me.InputList
-      Dim listaThreads As List(Of Integer) = New List(Of Integer)
+      Dim iniciosBloque As List(Of Integer) = New List(Of Integer)
 
       ' Chunk size grows with the input; from 100000 lines on it is a tenth, so 250000 lines give
       ' chunks of 25000.
@@ -55,12 +55,12 @@ Namespace Database.Definitions
       End If
 
       For i = 0 To (Me.InputList.Length - 1) Step Me.CurrentStep
-        listaThreads.Add(i)
+        iniciosBloque.Add(i)
       Next
 
       ' Chunks run one after another on the calling thread; an empty list yields no chunks.
-      For Each iThread As Integer In listaThreads
-        RemovePostgreEscapeSequences(iThread)
+      For Each inicioBloque As Integer In iniciosBloque
+        RemovePostgreEscapeSequences(inicioBloque)
       Next
 
 
@@ -112,35 +112,35 @@ Namespace Database.Definitions
             ' One slot per input character is enough, since each input character writes at most
             ' one output character.
             Dim chars(_Output(i).Length) As Char
-            Dim index2 As Integer = 0
+            Dim outLength As Integer = 0
 
             For pos = 0 To _Output(i).Length - 1
               Select Case _Output(i)(pos)
                 Case "\"c
                   If leaveNext = True Then
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                     leaveNext = False
                   Else
                     leaveNext = True
                   End If
                 Case "b"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.cb
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.cb
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case "f"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.cf
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.cf
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 ' An escaped N, the null marker of COPY text format, is dropped together with its
                 ' backslash.
@@ -148,54 +148,54 @@ Namespace Database.Definitions
                   If leaveNext Then
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case "n"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.cn
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.cn
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case "r"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.cr
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.cr
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case "t"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.ct
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.ct
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case "v"c
                   If leaveNext Then
-                    chars(index2) = PgEscapeRemover.cv
-                    index2 += 1
+                    chars(outLength) = PgEscapeRemover.cv
+                    outLength += 1
                     leaveNext = False
                   Else
-                    chars(index2) = _Output(i)(pos)
-                    index2 += 1
+                    chars(outLength) = _Output(i)(pos)
+                    outLength += 1
                   End If
                 Case Else
-                  chars(index2) = _Output(i)(pos)
-                  index2 += 1
+                  chars(outLength) = _Output(i)(pos)
+                  outLength += 1
                   leaveNext = False
               End Select
             Next
 
             ' Only the filled part of the buffer becomes the new line.
-            _Output(i) = New String(chars, 0, index2)
+            _Output(i) = New String(chars, 0, outLength)
           End If
         End If
       Next
