@@ -191,15 +191,15 @@ Public Class JsonStringBuilderC
 
         ' The last fragment is trimmed, and its final character decides the state.
         Dim ultimaentrada As String = Lista(Lista.Count - 1).Trim
-        Dim antepenultimocaracter As String = If(ultimaentrada.Length > 0, ultimaentrada(ultimaentrada.Length - 1).ToString, "")
+        Dim ultimocaracter As String = If(ultimaentrada.Length > 0, ultimaentrada(ultimaentrada.Length - 1).ToString, "")
         ' Whitespace-only fragments are removed, and the one before is checked instead. The
         ' recursion stops when the list is empty.
         If ultimaentrada = "" Then
             Lista.RemoveAt(Lista.Count - 1)
             RecalcularProximoComillaIZquierda()
-        ElseIf antepenultimocaracter.LikeM("{", ",", "[") Then
+        ElseIf ultimocaracter.LikeM("{", ",", "[") Then
             Proximocomillaizquierda = False
-        ElseIf antepenultimocaracter.LikeM("]", "}") Then
+        ElseIf ultimocaracter.LikeM("]", "}") Then
             Proximocomillaizquierda = True
         ElseIf ultimaentrada.StartsWith("""") AndAlso ultimaentrada.Contains(":") Then
             Proximocomillaizquierda = True
