@@ -46,7 +46,7 @@ Namespace Database.Definitions
         ' last interval.
         If Me.Report_StartTime = Nothing Then Return ""
         Dim totalSeconds As Double = (DateTime.UtcNow - Me.Report_StartTime).TotalSeconds
-        Return Math.Round((CDbl(Stats_TotalProcessed) / CDbl(totalSeconds)), 2) & " rows/sec"
+        Return Math.Round((CDbl(Stats_TotalProcessed) / totalSeconds), 2) & " rows/sec"
       End Get
     End Property
 
@@ -118,7 +118,7 @@ Namespace Database.Definitions
         Dim logNumRows As Integer = Me.Read_CurrentPosition - Me.logProcessed
 
         If logNumRows > 0 Then
-          Dim logMSPerRow As Double = Math.Round(CDbl(logTotalMS / logNumRows), 2)
+          Dim logMSPerRow As Double = Math.Round(logTotalMS / logNumRows, 2)
           response = "+" & logNumRows.ToString() & " | " & Me.Stats_Percentage & "% | " & Me.Stats_TotalProcessed.ToString() & " of " & Me.Read_TotalResults & " | " & logMSPerRow.ToString & " ms/row"
         Else
           response = Me.Stats_TotalProcessed.ToString() & " of " & Me.Read_TotalResults
