@@ -72,8 +72,7 @@ Public Class JalvitoS3ClientC
         End If
         ' .Result blocks the calling thread until signing finishes. A failure surfaces wrapped in
         ' an AggregateException.
-        Dim url = MinioClient.PresignedGetObjectAsync(args).Result
-        Return url
+        Return MinioClient.PresignedGetObjectAsync(args).Result
     End Function
 
     ''' <summary>
@@ -101,8 +100,7 @@ Public Class JalvitoS3ClientC
         args = args.WithBucket(BucketName).WithObject(_RutaRelativas3).WithExpiry(expirationSeconds)
         ' This blocks like SignGet. The URL allows one PUT to this key until expirationSeconds
         ' runs out.
-        Dim url = MinioClient.PresignedPutObjectAsync(args).Result
-        Return url
+        Return MinioClient.PresignedPutObjectAsync(args).Result
     End Function
 
     ''' <summary>
@@ -254,8 +252,7 @@ Public Class JalvitoS3ClientC
         Public Function Recibir1() As item
             SyncLock Cola
                 If Cola.Count > 0 Then
-                    Dim first = Cola.Dequeue
-                    Return first
+                    Return Cola.Dequeue
                 End If
             End SyncLock
             Return Nothing
@@ -331,8 +328,7 @@ Public Class JalvitoS3ClientC
             If bytes Is Nothing OrElse bytes.Length = 0 Then Return CType(Nothing, T)
             Dim json = Encoding.UTF8.GetString(bytes)
             If json Is Nothing OrElse json.Length = 0 Then Return CType(Nothing, T)
-            Dim objeto = JsonSerializer.Deserialize(Of T)(json)
-            Return objeto
+            Return JsonSerializer.Deserialize(Of T)(json)
         Catch ex As Exception
             Logs.Debug(ex, "s3.jobject.read_failed {S3Path}", _RutaRelativas3)
         End Try
@@ -693,8 +689,7 @@ Public Class JalvitoS3ClientC
         Try
             Dim args As New StatObjectArgs()
             args = args.WithBucket(BucketName).WithObject(_RutaRelativas3)
-            Dim stat = Await MinioClient.StatObjectAsync(args)
-            Return stat
+            Return Await MinioClient.StatObjectAsync(args)
         Catch ex As Exception
             Logs.Debug(ex, "s3.metadata.stat_failed {S3Path}", _RutaRelativas3)
             Return Nothing
@@ -709,8 +704,7 @@ Public Class JalvitoS3ClientC
         Try
             Dim args As New StatObjectArgs()
             args = args.WithBucket(BucketName).WithObject(_item.Key)
-            Dim stat = Await MinioClient.StatObjectAsync(args)
-            Return stat
+            Return Await MinioClient.StatObjectAsync(args)
         Catch ex As Exception
             Logs.Debug(ex, "s3.metadata.stat_failed {S3Path}", _item.Key)
             Return Nothing
@@ -793,8 +787,7 @@ Public Class JalvitoS3ClientC
         ' Exceptions become an Unhealthy result with the exception attached instead of escaping to
         ' the health check host.
         Try
-            Dim resultado As Boolean = Await HealthCheckAsync()
-            If resultado Then Return HealthCheckResult.Healthy()
+            If Await HealthCheckAsync() Then Return HealthCheckResult.Healthy()
             Return HealthCheckResult.Unhealthy()
         Catch ex As Exception
             Return HealthCheckResult.Unhealthy("Error", ex)
