@@ -114,7 +114,6 @@ Public Class JalvitoS3ClientC
     Public Function ListAll_GetEnumerator(_RutaRelativas3 As String, Optional files As Boolean = True, Optional directories As Boolean = False, Optional recursive As Boolean = True) As IAsyncEnumerator(Of Item)
         Iniciar()
         _RutaRelativas3 = NormalizePathWithPrefix(_RutaRelativas3)
-        Dim listItems As New List(Of Item)
 
         Dim listObjectsArgs As New ListObjectsArgs()
         listObjectsArgs.WithBucket(BucketName)
@@ -423,7 +422,6 @@ Public Class JalvitoS3ClientC
     Public Async Function FileExistAsync(_RutaRelativas3 As String) As Task(Of Boolean)
         Iniciar()
         If Not Connected Then Throw New Exception("No se puede descargar el archivo porque la conexión a S3 no es válida")
-        Dim foundItem As New List(Of Item)
         Dim listObjectsArgs As New ListObjectsArgs()
         listObjectsArgs.WithBucket(BucketName)
         ' This matches every key that starts with the given text, so "a" also matches "ab.txt". It
