@@ -450,18 +450,17 @@ Public Class JalvitoS3ClientC
         If ArchivoASubir <> "" AndAlso IO.File.Exists(ArchivoASubir) Then
             Dim infoLocal As New IO.FileInfo(ArchivoASubir)
             ' FileList adds the prefix itself, so it gets the path without it.
-            Dim folder1 = Await FileList(rutaSinPrefijo, True, -1)
-            If folder1 IsNot Nothing AndAlso folder1.Count > 0 Then
-                Dim destino = folder1.First
-                ' changeInSize is true when the remote and local sizes are equal. The upload is
-                ' skipped only when the sizes match and the local file was last written before the
-                ' remote object was modified. For example, 100 bytes locally and 100 bytes
-                ' remotely with a later remote date skips; 99 bytes remotely uploads.
-                Dim changeInSize As Boolean = destino.Size = infoLocal.Length
-                Dim changeInDate As Boolean = False
-                If infoLocal.LastWriteTimeUtc < destino.LastModifiedDateTime Then changeInDate = True
-                If changeInSize Then
-                    If changeInDate Then
+            Dim remotos = Await FileList(rutaSinPrefijo, True, -1)
+            If remotos IsNot Nothing AndAlso remotos.Count > 0 Then
+                Dim destino = remotos.First
+                ' The upload is skipped only when the sizes match and the local file was last
+                ' written before the remote object was modified. For example, 100 bytes locally
+                ' and 100 bytes remotely with a later remote date skips; 99 bytes remotely uploads.
+                Dim mismoTamano As Boolean = destino.Size = infoLocal.Length
+                Dim remotoMasReciente As Boolean = False
+                If infoLocal.LastWriteTimeUtc < destino.LastModifiedDateTime Then remotoMasReciente = True
+                If mismoTamano Then
+                    If remotoMasReciente Then
                         Return
                     End If
                 End If
