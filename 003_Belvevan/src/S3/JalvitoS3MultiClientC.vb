@@ -47,14 +47,14 @@ Public Class JalvitoS3MultiClientC
     ''' </summary>
     Public Async Function WriteBytesAsync(ByVal s3Path As String, data As Byte()) As Task(Of Boolean)
 
-        Dim r As Boolean = False
+        Dim algunExito As Boolean = False
         Try
             For Each cliente In Clients
                 ' Primer intento inmediato
                 Dim intento1 = False
                 Try
                     Await cliente.BytesUploadAsync(s3Path, data)
-                    r = True
+                    algunExito = True
                     intento1 = True
                 Catch ex As Exception
                     Logs.Debug(ex, "s3.multi.write_bytes_attempt1_failed {S3Path} {Host}", s3Path, cliente.host)
@@ -65,7 +65,7 @@ Public Class JalvitoS3MultiClientC
                 Try
                     ' Second and last attempt for this client, made right away with no delay.
                     Await cliente.BytesUploadAsync(s3Path, data)
-                    r = True
+                    algunExito = True
                 Catch ex As Exception
                     Logs.Warning(ex, "s3.multi.write_bytes_retry_failed {S3Path} {Host}", s3Path, cliente.host)
                 End Try
@@ -74,20 +74,20 @@ Public Class JalvitoS3MultiClientC
             Logs.Error(ex, "s3.multi.write_bytes_outer_failed {S3Path}", s3Path)
         End Try
 
-        Return r
+        Return algunExito
     End Function
 
     ''' <summary>
     ''' Each client gets up to five attempts. Returns True if any client succeeded.
     ''' </summary>
     Public Async Function UploadFileAsync(ByVal s3Path As String, ByVal [File] As String) As Task(Of Boolean)
-        Dim r As Boolean = False
+        Dim algunExito As Boolean = False
         For Each cliente In Clients
             ' Máximo 5 intentos por cliente
             For intento = 1 To 5
                 Try
                     Await cliente.FileUploadAsync(s3Path, [File])
-                    r = True
+                    algunExito = True
                     ' Leaves only the attempt loop, so the upload still goes on to the remaining
                     ' clients.
                     Exit For
@@ -97,7 +97,7 @@ Public Class JalvitoS3MultiClientC
                 End Try
             Next
         Next
-        Return r
+        Return algunExito
     End Function
 
     Public Async Function ReadFileAsync(ByVal s3Path As String) As Task(Of Byte())
