@@ -102,8 +102,8 @@ Public Class MyAppKVClient
                 Throw New HttpRequestException($"KV POST failed ({CInt(httpResponse.StatusCode)}): {body}")
             End If
 
-            Dim mon = JsonSerializer.Deserialize(Of MyAppKVResponse)(body, JsonOpts)
-            Return mon IsNot Nothing AndAlso mon.success
+            Dim kvResponse = JsonSerializer.Deserialize(Of MyAppKVResponse)(body, JsonOpts)
+            Return kvResponse IsNot Nothing AndAlso kvResponse.success
         End Using
     End Function
 
