@@ -141,9 +141,7 @@ Public Class NtfyClientC
         Dim baseUrl = _options.ServerUrl.TrimEnd("/"c)
 
         ' Create POST request to the topic URL
-        Dim request = New HttpRequestMessage(HttpMethod.Post, $"{baseUrl}/{topic}")
-
-        Return request
+        Return New HttpRequestMessage(HttpMethod.Post, $"{baseUrl}/{topic}")
     End Function
 
     ''' <summary>
