@@ -171,26 +171,26 @@ Public Class Utilities
             If hasTaxesIncluded = True Then
                 ' Here the running amount includes VAT, because unitPrice does. It is only rounded
                 ' after the discounts.
-                Dim subtotalSinIva As Decimal = unitPrice * quantity
+                Dim subtotalConIva As Decimal = unitPrice * quantity
 
                 ' AplicApModificado aquí para incluir la resta de Descuento Fijo
                 If percentDiscount <> 0 Then
                     ' This subtracts the rounded discount amount, while the net branch rounds the
                     ' discounted amount. The two branches round at different points.
-                    subtotalSinIva = subtotalSinIva - Math.Round(subtotalSinIva * (percentDiscount / 100), 2, MidpointRounding.AwayFromZero)
+                    subtotalConIva = subtotalConIva - Math.Round(subtotalConIva * (percentDiscount / 100), 2, MidpointRounding.AwayFromZero)
                 End If
                 If fixedDiscount <> 0 Then
                     ' fixedDiscount is taken as a gross amount per unit here.
-                    subtotalSinIva = subtotalSinIva - Math.Round(fixedDiscount * quantity, 2, MidpointRounding.AwayFromZero)
+                    subtotalConIva = subtotalConIva - Math.Round(fixedDiscount * quantity, 2, MidpointRounding.AwayFromZero)
                 End If
                 ' Example: qty 3, 12.10, 10%, fixed 1.00, 21%: 36.30 − 3.63 − 3.00 = 29.67 is the
                 ' Total, and 29.67 / 1.21 = 24.52 is the Subtotal.
-                subtotalSinIva = Math.Round(subtotalSinIva, 2, MidpointRounding.AwayFromZero)
+                subtotalConIva = Math.Round(subtotalConIva, 2, MidpointRounding.AwayFromZero)
                 ' Calcular el subtotal sin IVA (si hasTaxesIncluded es True)
-                result.Subtotal = Math.Round(subtotalSinIva / taxDivisor, 2, MidpointRounding.AwayFromZero)
+                result.Subtotal = Math.Round(subtotalConIva / taxDivisor, 2, MidpointRounding.AwayFromZero)
 
                 ' Total con impuestos (ya incluye IVA)
-                result.Total = subtotalSinIva ' El total es el subtotal con IVA ya calculado
+                result.Total = subtotalConIva ' El total es el subtotal con IVA ya calculado
             Else
                 ' Calcular el subtotal con impuestos sumando el impuesto si corresponde
                 Dim subtotalSinIva As Decimal = Math.Round(unitPrice * quantity, 2, MidpointRounding.AwayFromZero)
