@@ -36,7 +36,7 @@ Public Module TimeZoneHelper
         Next
 
         ' Diccionario de identificadores de zona a zonas de Windows
-        Dim ianaToWindows As New Dictionary(Of String, String) From {
+        Dim guidToWindows As New Dictionary(Of String, String) From {
             {"2de3ea49-3965-4d55-9f71-1cdc031eb7b4", "Line Islands Standard Time"},
             {"35dcf196-dea0-42da-9c0e-3aca899dc067", "Samoa Standard Time"},
             {"70d8ca47-e81d-41d2-ac59-8d68cf49bfef", "Tonga Standard Time"},
@@ -181,7 +181,7 @@ Public Module TimeZoneHelper
         }
 
         ' Resolver las zonas de Windows y almacenarlas en el cache
-        For Each pair In ianaToWindows
+        For Each pair In guidToWindows
             ' Keys are GUID strings, each mapped to a Windows zone ID. An unresolvable entry is
             ' skipped, so its GUID then resolves to DefaultTimeZone.
             Try
