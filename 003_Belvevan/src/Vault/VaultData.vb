@@ -521,10 +521,8 @@ Public Class VaultData
     ''' <param name="data">Los datos en formato de array de bytes de los cuales se calculará el HMAC.</param>
     ''' <returns>Una cadena hexadecimal que representa el valor HMAC calculado.</returns>
     Private Function CalcularHMAC(passBytes() As Byte, data() As Byte) As String
-        Dim cadena As Byte() = data
-        Dim keyh As Byte() = (passBytes)
-        Dim hmac As New HMACSHA256(keyh)
-        Dim hash As String = System.BitConverter.ToString(hmac.ComputeHash(cadena)).Replace("-", "").ToLower
+        Dim hmac As New HMACSHA256(passBytes)
+        Dim hash As String = System.BitConverter.ToString(hmac.ComputeHash(data)).Replace("-", "").ToLower
         hmac.Dispose()
         Return hash
     End Function
