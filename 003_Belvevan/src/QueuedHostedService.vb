@@ -37,17 +37,17 @@ Public Class QueuedHostedService
                 End If
 
                 Try
-                    Dim stardTime = New Stopwatch()
-                    stardTime.Restart()
+                    Dim watch = New Stopwatch()
+                    watch.Restart()
 
                     'Ejecutamos workItem con una Task abstracta, y esperamos
                     Await workItem.refTask.Invoke(stoppingToken)
 
-                    stardTime.Stop()
+                    watch.Stop()
                     SyncLock Log
                         ' ElapsedTicks counts Stopwatch ticks, whose length depends on
                         ' Stopwatch.Frequency. They are not TimeSpan ticks.
-                        Log.Add("[" & DateTime.UtcNow.ToTimeMYSQL(False) & "] [Ok] [" & workItem.description & "] - " & stardTime.ElapsedTicks.ToString)
+                        Log.Add("[" & DateTime.UtcNow.ToTimeMYSQL(False) & "] [Ok] [" & workItem.description & "] - " & watch.ElapsedTicks.ToString)
                         If Log.Count > 300 Then Log.RemoveRange(0, Log.Count - 300)
                     End SyncLock
 
