@@ -324,9 +324,9 @@ Public Class JalvitoS3ClientC
         ' content or JSON that does not match T. Failures are logged only at Debug level.
         Try
             Dim bytes = Await BytesReadAsync(_RutaRelativas3)
-            If bytes Is Nothing OrElse bytes.Length = 0 Then Return CType(Nothing, T)
+            If bytes Is Nothing OrElse bytes.Length = 0 Then Return Nothing
             Dim json = Encoding.UTF8.GetString(bytes)
-            If json Is Nothing OrElse json.Length = 0 Then Return CType(Nothing, T)
+            If json Is Nothing OrElse json.Length = 0 Then Return Nothing
             Return JsonSerializer.Deserialize(Of T)(json)
         Catch ex As Exception
             Logs.Debug(ex, "s3.jobject.read_failed {S3Path}", _RutaRelativas3)
