@@ -12,10 +12,10 @@ Public Class Crypt
 	''' 128 bits gives 16 bytes, created once per process. Every Encrypt in the process reuses this
 	''' salt, which is why the cache can be keyed by passphrase alone.
 	''' </summary>
-	Private Shared saltStringBytes As Byte() = GenerateRandomEntropy(128)
+	Private Shared saltStringBytes As Byte() = GenerateRandomEntropy(Keysize)
 	Private Const Keysize As Integer = 128
 	Private Const DerivationIterations As Integer = 1000
-	Private Shared xAesManaged As Aes = System.Security.Cryptography.Aes.Create()
+	Private Shared sharedAes As Aes = System.Security.Cryptography.Aes.Create()
 	''' <summary>
 	''' Skips repeating PBKDF2 for a passphrase already seen. Access must stay inside SyncLock.
 	''' </summary>
@@ -23,22 +23,18 @@ Public Class Crypt
 
 	Public Shared Function Encrypt(ByVal plainText As String, ByVal passPhrase As String) As String
 		Dim plainTextBytes As Byte() = Encoding.UTF8.GetBytes(plainText)
-		Dim cachedKey As Byte()
+		Dim key As Byte()
 		SyncLock keyCache
-			Dim value As Byte()
 			If keyCache.ContainsKey(passPhrase) Then
-				value = keyCache(passPhrase)
+				key = keyCache(passPhrase)
 			Else
-				value = Rfc2898DeriveBytes.Pbkdf2(passPhrase, saltStringBytes, DerivationIterations, _
+				key = Rfc2898DeriveBytes.Pbkdf2(passPhrase, saltStringBytes, DerivationIterations, _
 						HashAlgorithmName.SHA512, 16)
-				keyCache.Add(passPhrase, value)
+				keyCache.Add(passPhrase, key)
 			End If
-			cachedKey = value
 		End SyncLock
-		Dim key As Byte() = cachedKey
-		Dim lAesManaged As Aes = xAesManaged
-		Dim iv As Byte() = GenerateRandomEntropy(128)
-		Using cryptoTransform As ICryptoTransform = lAesManaged.CreateEncryptor(key, iv)
+		Dim iv As Byte() = GenerateRandomEntropy(Keysize)
+		Using cryptoTransform As ICryptoTransform = sharedAes.CreateEncryptor(key, iv)
 			Using memoryStream As New MemoryStream()
 				Using cryptoStream As New CryptoStream(memoryStream, cryptoTransform, CryptoStreamMode.Write)
 					cryptoStream.Write(plainTextBytes, 0, plainTextBytes.Length)

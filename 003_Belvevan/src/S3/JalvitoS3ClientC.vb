@@ -72,8 +72,7 @@ Public Class JalvitoS3ClientC
         End If
         ' .Result blocks the calling thread until signing finishes. A failure surfaces wrapped in
         ' an AggregateException.
-        Dim url = MinioClient.PresignedGetObjectAsync(args).Result
-        Return url
+        Return MinioClient.PresignedGetObjectAsync(args).Result
     End Function
 
     ''' <summary>
@@ -101,8 +100,7 @@ Public Class JalvitoS3ClientC
         args = args.WithBucket(BucketName).WithObject(_RutaRelativas3).WithExpiry(expirationSeconds)
         ' This blocks like SignGet. The URL allows one PUT to this key until expirationSeconds
         ' runs out.
-        Dim url = MinioClient.PresignedPutObjectAsync(args).Result
-        Return url
+        Return MinioClient.PresignedPutObjectAsync(args).Result
     End Function
 
     ''' <summary>
@@ -116,7 +114,6 @@ Public Class JalvitoS3ClientC
     Public Function ListAll_GetEnumerator(_RutaRelativas3 As String, Optional files As Boolean = True, Optional directories As Boolean = False, Optional recursive As Boolean = True) As IAsyncEnumerator(Of Item)
         Iniciar()
         _RutaRelativas3 = NormalizePathWithPrefix(_RutaRelativas3)
-        Dim listItems As New List(Of Item)
 
         Dim listObjectsArgs As New ListObjectsArgs()
         listObjectsArgs.WithBucket(BucketName)
@@ -254,8 +251,7 @@ Public Class JalvitoS3ClientC
         Public Function Recibir1() As item
             SyncLock Cola
                 If Cola.Count > 0 Then
-                    Dim first = Cola.Dequeue
-                    Return first
+                    Return Cola.Dequeue
                 End If
             End SyncLock
             Return Nothing
@@ -328,11 +324,10 @@ Public Class JalvitoS3ClientC
         ' content or JSON that does not match T. Failures are logged only at Debug level.
         Try
             Dim bytes = Await BytesReadAsync(_RutaRelativas3)
-            If bytes Is Nothing OrElse bytes.Length = 0 Then Return CType(Nothing, T)
+            If bytes Is Nothing OrElse bytes.Length = 0 Then Return Nothing
             Dim json = Encoding.UTF8.GetString(bytes)
-            If json Is Nothing OrElse json.Length = 0 Then Return CType(Nothing, T)
-            Dim objeto = JsonSerializer.Deserialize(Of T)(json)
-            Return objeto
+            If json Is Nothing OrElse json.Length = 0 Then Return Nothing
+            Return JsonSerializer.Deserialize(Of T)(json)
         Catch ex As Exception
             Logs.Debug(ex, "s3.jobject.read_failed {S3Path}", _RutaRelativas3)
         End Try
@@ -427,7 +422,6 @@ Public Class JalvitoS3ClientC
     Public Async Function FileExistAsync(_RutaRelativas3 As String) As Task(Of Boolean)
         Iniciar()
         If Not Connected Then Throw New Exception("No se puede descargar el archivo porque la conexión a S3 no es válida")
-        Dim foundItem As New List(Of Item)
         Dim listObjectsArgs As New ListObjectsArgs()
         listObjectsArgs.WithBucket(BucketName)
         ' This matches every key that starts with the given text, so "a" also matches "ab.txt". It
@@ -456,18 +450,17 @@ Public Class JalvitoS3ClientC
         If ArchivoASubir <> "" AndAlso IO.File.Exists(ArchivoASubir) Then
             Dim infoLocal As New IO.FileInfo(ArchivoASubir)
             ' FileList adds the prefix itself, so it gets the path without it.
-            Dim folder1 = Await FileList(rutaSinPrefijo, True, -1)
-            If folder1 IsNot Nothing AndAlso folder1.Count > 0 Then
-                Dim destino = folder1.First
-                ' changeInSize is true when the remote and local sizes are equal. The upload is
-                ' skipped only when the sizes match and the local file was last written before the
-                ' remote object was modified. For example, 100 bytes locally and 100 bytes
-                ' remotely with a later remote date skips; 99 bytes remotely uploads.
-                Dim changeInSize As Boolean = destino.Size = infoLocal.Length
-                Dim changeInDate As Boolean = False
-                If infoLocal.LastWriteTimeUtc < destino.LastModifiedDateTime Then changeInDate = True
-                If changeInSize Then
-                    If changeInDate Then
+            Dim remotos = Await FileList(rutaSinPrefijo, True, -1)
+            If remotos IsNot Nothing AndAlso remotos.Count > 0 Then
+                Dim destino = remotos.First
+                ' The upload is skipped only when the sizes match and the local file was last
+                ' written before the remote object was modified. For example, 100 bytes locally
+                ' and 100 bytes remotely with a later remote date skips; 99 bytes remotely uploads.
+                Dim mismoTamano As Boolean = destino.Size = infoLocal.Length
+                Dim remotoMasReciente As Boolean = False
+                If infoLocal.LastWriteTimeUtc < destino.LastModifiedDateTime Then remotoMasReciente = True
+                If mismoTamano Then
+                    If remotoMasReciente Then
                         Return
                     End If
                 End If
@@ -693,8 +686,7 @@ Public Class JalvitoS3ClientC
         Try
             Dim args As New StatObjectArgs()
             args = args.WithBucket(BucketName).WithObject(_RutaRelativas3)
-            Dim stat = Await MinioClient.StatObjectAsync(args)
-            Return stat
+            Return Await MinioClient.StatObjectAsync(args)
         Catch ex As Exception
             Logs.Debug(ex, "s3.metadata.stat_failed {S3Path}", _RutaRelativas3)
             Return Nothing
@@ -709,8 +701,7 @@ Public Class JalvitoS3ClientC
         Try
             Dim args As New StatObjectArgs()
             args = args.WithBucket(BucketName).WithObject(_item.Key)
-            Dim stat = Await MinioClient.StatObjectAsync(args)
-            Return stat
+            Return Await MinioClient.StatObjectAsync(args)
         Catch ex As Exception
             Logs.Debug(ex, "s3.metadata.stat_failed {S3Path}", _item.Key)
             Return Nothing
@@ -793,8 +784,7 @@ Public Class JalvitoS3ClientC
         ' Exceptions become an Unhealthy result with the exception attached instead of escaping to
         ' the health check host.
         Try
-            Dim resultado As Boolean = Await HealthCheckAsync()
-            If resultado Then Return HealthCheckResult.Healthy()
+            If Await HealthCheckAsync() Then Return HealthCheckResult.Healthy()
             Return HealthCheckResult.Unhealthy()
         Catch ex As Exception
             Return HealthCheckResult.Unhealthy("Error", ex)
