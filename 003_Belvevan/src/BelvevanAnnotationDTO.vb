@@ -17,7 +17,7 @@ Public Class BelvevanAnnotationDTO
     ''' <summary>
     ''' Exposes the Guid ID as text for IJsonUpdateable, while the public ID stays typed as Guid.
     ''' </summary>
-    Private ReadOnly Property ID1 As String Implements IJsonUpdateable.ID
+    Private ReadOnly Property IJsonUpdateable_ID As String Implements IJsonUpdateable.ID
         Get
             Return ID.STR
         End Get

@@ -300,24 +300,24 @@ Public Class BelvevanDynamicRowDTO
 		Throw New NotImplementedException()
 	End Sub
 
-	Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+	Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
 		Throw New NotImplementedException()
 	End Function
 
-	Public Function Equalsxxx(other As Object) As Boolean Implements IEquatable(Of Object).Equals
+	Public Function IEquatable_Equals(other As Object) As Boolean Implements IEquatable(Of Object).Equals
 		If other Is Nothing Then
 			Return False
 		End If
 
-		Dim otherFunctionalityToExport = TryCast(other, BelvevanDynamicRowDTO)
-		If otherFunctionalityToExport Is Nothing Then
+		Dim otherRow = TryCast(other, BelvevanDynamicRowDTO)
+		If otherRow Is Nothing Then
 			Return False
 		End If
 
-		Return otherFunctionalityToExport.ID = ID
+		Return otherRow.ID = ID
 	End Function
 
-	Public Function Equalssdsd(other As BelvevanDynamicRowDTO) As Boolean Implements IEquatable(Of BelvevanDynamicRowDTO).Equals
+	Public Function IEquatable_Equals(other As BelvevanDynamicRowDTO) As Boolean Implements IEquatable(Of BelvevanDynamicRowDTO).Equals
 		If other Is Nothing Then
 			Return False
 		End If
