@@ -57,24 +57,24 @@ Public Class BelvevanApiCallLogger
 
                 ' Masked values go into a new dictionary, so APISendValues keeps the real
                 ' values for event subscribers. Only the logged copy is masked.
-                Dim s = New Dictionary(Of String, String)
+                Dim loggedValues = New Dictionary(Of String, String)
                 If APISendValues IsNot Nothing Then
                     For Each kv In APISendValues
                         ' The key test is a case-insensitive substring match, so keys such as
                         ' "UserPassword" or "X_BELVEVAN_APIKEY" are masked too. Values are
                         ' never inspected.
                         If kv.Key.Contains("belvevan_apikey", StringComparison.OrdinalIgnoreCase) Then
-                            s.Add(kv.Key, "*****")
+                            loggedValues.Add(kv.Key, "*****")
                         ElseIf kv.Key.Contains("pass", StringComparison.OrdinalIgnoreCase) OrElse kv.Key.Contains("contraseña", StringComparison.OrdinalIgnoreCase) OrElse kv.Key.Contains("contrasena", StringComparison.OrdinalIgnoreCase) Then
-                            s.Add(kv.Key, "*****")
+                            loggedValues.Add(kv.Key, "*****")
                         Else
-                            s.Add(kv.Key, kv.Value)
+                            loggedValues.Add(kv.Key, kv.Value)
                         End If
                     Next
                 End If
 
                 Dim reporte = New With {
-                    .APIInfo = New With {.APIEndPoint = APIEndPoint, .APIFunction = APIFunction, .APISendValues = s},
+                    .APIInfo = New With {.APIEndPoint = APIEndPoint, .APIFunction = APIFunction, .APISendValues = loggedValues},
                     .UserInfo = New With {.UserEmail = UserEmail, .UserName = UserName, .UserID = UserID, .UserAgent = UserAgent, .UserIP = UserIP},
                     .StatusCode = StatusCode,
                     .StatusDescription = Description}
@@ -125,7 +125,7 @@ Public Class BelvevanApiCallLogger
 
     Private Shared cantidadOks As Decimal
     Private Shared cantidadErrores As Decimal
-    Private Shared multimoReset As Date
+    Private Shared ultimoReset As Date
 
     ''' <summary>
     ''' Failures are throttled per one-second window. The window restarts once the last reset is
@@ -136,11 +136,11 @@ Public Class BelvevanApiCallLogger
         If Not data.Ok Then
             ' The default Date value lies far in the past, so the first failure always opens a
             ' new window.
-            If multimoReset < Date.UtcNow.AddSeconds(-1) Then
+            If ultimoReset < Date.UtcNow.AddSeconds(-1) Then
 
 
                 cantidadErrores = 0
-                multimoReset = Date.UtcNow
+                ultimoReset = Date.UtcNow
             End If
 
             If cantidadErrores < 4 Then

@@ -30,9 +30,9 @@ Public Class AnnotationGetResponse
         MyBase.New(obj)
         Me.Annotations = New List(Of BelvevanAnnotationDTO)
         If obj IsNot Nothing Then
-            Dim zList As JsonElement = obj.Obj_Respuesta_PN
-            If zList.IsNotNull AndAlso zList.GetArrayLength > 0 Then
-                For Each item As JsonElement In zList.EnumerateArray
+            Dim annotationsJson As JsonElement = obj.Obj_Respuesta_PN
+            If annotationsJson.IsNotNull AndAlso annotationsJson.GetArrayLength > 0 Then
+                For Each item As JsonElement In annotationsJson.EnumerateArray
                     Me.Annotations.Add(New BelvevanAnnotationDTO(item))
                 Next
             End If

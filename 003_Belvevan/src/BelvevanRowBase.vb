@@ -24,18 +24,18 @@ Public MustInherit Class BelvevanRowBase
 	''' not present is simply skipped.
 	''' </summary>
 	Public Function ToWriteOperationCompatibleDic() As Dictionary(Of String, String)
-		Dim x = ToDic()
-		x.Remove("fecha")
-		x.Remove("fechaia")
-		x.Remove("fecham")
-		x.Remove("modificado")
-		x.Remove("fechasyn")
-		x.Remove("eliminado")
-		x.Remove("idrelacionlistador")
+		Dim dic = ToDic()
+		dic.Remove("fecha")
+		dic.Remove("fechaia")
+		dic.Remove("fecham")
+		dic.Remove("modificado")
+		dic.Remove("fechasyn")
+		dic.Remove("eliminado")
+		dic.Remove("idrelacionlistador")
 
-		x.Remove("usuarioid")
-		x.Remove("ubicacionid")
-		Return x
+		dic.Remove("usuarioid")
+		dic.Remove("ubicacionid")
+		Return dic
 	End Function
 
 	Public Function ToWriteOperation() As WriteOperation

@@ -15,10 +15,10 @@ Public Class FileResponse
 
             If JSon.EsNulo = False AndAlso JSon.GetArrayLength <> 0 Then
                 For Each item In JSon.EnumerateArray
-                    Dim JALVITORow As New BelvevanFileDTO(item)
+                    Dim fileDTO As New BelvevanFileDTO(item)
                     ' Files are keyed by Id. TryAdd keeps the first of any repeated Ids instead of
                     ' throwing.
-                    Me.Files.TryAdd(JALVITORow.Id, JALVITORow)
+                    Me.Files.TryAdd(fileDTO.Id, fileDTO)
                 Next
             End If
 

@@ -45,18 +45,18 @@ Public Class HttpResponseBytes
 
         If sourceHeaders IsNot Nothing AndAlso sourceHeaders.Count > 0 Then
 
-            Dim [Enum] As IEnumerator = sourceHeaders.Keys.GetEnumerator
-            While [Enum].MoveNext
-                Dim Key As String = [Enum].Current
+            Dim enumerator As IEnumerator = sourceHeaders.Keys.GetEnumerator
+            While enumerator.MoveNext
+                Dim Key As String = enumerator.Current
                 Dim Value As String = sourceHeaders.Item(Key)
                 ' Values are appended to an existing key, so a header seen in several calls keeps
                 ' every value.
                 If Not Headers.ContainsKey(Key) Then Headers.Add(Key, New List(Of String))
                 Headers.Item(Key).Add(Value)
             End While
-            Dim IEn As IDisposable = TryCast([Enum], IDisposable)
-            If IEn IsNot Nothing Then
-                IEn.Dispose()
+            Dim disposable As IDisposable = TryCast(enumerator, IDisposable)
+            If disposable IsNot Nothing Then
+                disposable.Dispose()
             End If
 
         End If
@@ -69,21 +69,21 @@ Public Class HttpResponseBytes
 
         If sourceHeaders IsNot Nothing AndAlso sourceHeaders.Count > 0 Then
 
-            Dim [Enum] As IEnumerator(Of KeyValuePair(Of String, IEnumerable(Of String))) = sourceHeaders.GetEnumerator
-            While [Enum].MoveNext
+            Dim enumerator As IEnumerator(Of KeyValuePair(Of String, IEnumerable(Of String))) = sourceHeaders.GetEnumerator
+            While enumerator.MoveNext
                 ' Headers with an empty name or no values are skipped.
-                If [Enum].Current.Key <> "" Then
-                    If [Enum].Current.Value IsNot Nothing AndAlso [Enum].Current.Value.Count > 0 Then
+                If enumerator.Current.Key <> "" Then
+                    If enumerator.Current.Value IsNot Nothing AndAlso enumerator.Current.Value.Count > 0 Then
                         ' TryAdd keeps the first list for a key, so a later call with the same
                         ' name leaves the earlier values in place, unlike the other overload,
                         ' which appends.
-                        Headers.TryAdd([Enum].Current.Key, [Enum].Current.Value.ToList)
+                        Headers.TryAdd(enumerator.Current.Key, enumerator.Current.Value.ToList)
                     End If
                 End If
 
             End While
-            If [Enum] IsNot Nothing Then
-                [Enum].Dispose()
+            If enumerator IsNot Nothing Then
+                enumerator.Dispose()
             End If
 
         End If

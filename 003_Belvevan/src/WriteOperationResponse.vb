@@ -80,8 +80,8 @@ Public Class WriteOperationResponse
 
         ' With no body, every count and time stays 0 and Results stays empty.
         If Obj.IsNull = False AndAlso Obj.Obj_Respuesta_PN.EsNulo = False Then
-            Dim x = Obj.Obj_Respuesta_PN
-            Dim resultados = x.ReadProperty("resultado")
+            Dim payload = Obj.Obj_Respuesta_PN
+            Dim resultados = payload.ReadProperty("resultado")
             If resultados.IsNotNull AndAlso resultados.GetArrayLength > 0 Then
                 For Each r In resultados.EnumerateArray
                     If r.IsNotNull Then
@@ -93,16 +93,16 @@ Public Class WriteOperationResponse
                 Next
             End If
             ' Each missing key reads as 0.
-            Cantidad_NuevosEnSeccionPrincipal = x.ReadINT("nuevosprincipal", 0)
-            Cantidad_ActualizadosEnSeccionPrincipal = x.ReadINT("actualizadosprincipal", 0)
-            Cantidad_NuevosEnLista = x.ReadINT("nuevoslista", 0)
-            Cantidad_ActualizadosEnLista = x.ReadINT("actualizadoslista", 0)
-            Cantidad_Optimizados = x.ReadINT("optimizados", 0)
-            TiempoPrepararImportacion = x.ReadINT("tiempopreparacion", 0)
-            TiempoEjecutar = x.ReadINT("tiempoejecucion", 0)
-            TiempoCommit = x.ReadINT("tiempocommit", 0)
-            SeHaEjecutadorIndividual = x.ReadBool("ejcutadoindividualmente")
-            x = Nothing
+            Cantidad_NuevosEnSeccionPrincipal = payload.ReadINT("nuevosprincipal", 0)
+            Cantidad_ActualizadosEnSeccionPrincipal = payload.ReadINT("actualizadosprincipal", 0)
+            Cantidad_NuevosEnLista = payload.ReadINT("nuevoslista", 0)
+            Cantidad_ActualizadosEnLista = payload.ReadINT("actualizadoslista", 0)
+            Cantidad_Optimizados = payload.ReadINT("optimizados", 0)
+            TiempoPrepararImportacion = payload.ReadINT("tiempopreparacion", 0)
+            TiempoEjecutar = payload.ReadINT("tiempoejecucion", 0)
+            TiempoCommit = payload.ReadINT("tiempocommit", 0)
+            SeHaEjecutadorIndividual = payload.ReadBool("ejcutadoindividualmente")
+            payload = Nothing
             ' Every value has been copied out first, so nothing here reads Obj after it is
             ' disposed.
             Obj.Dispose()
