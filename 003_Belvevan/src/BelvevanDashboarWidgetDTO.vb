@@ -93,8 +93,7 @@ Public Class BelvevanDashboarWidgetDTO
         If jObject.ReadProperty("elementos").IsNotNull Then
             ' EnumerateArray throws InvalidOperationException if "elementos" is present but is not
             ' a JSON array. Each entry becomes one WidgetItemDTO, kept in array order.
-            Dim tElements = jObject.ReadProperty("elementos").EnumerateArray
-            For Each jElement In tElements
+            For Each jElement In jObject.ReadProperty("elementos").EnumerateArray
                 Me.Items.Add(New WidgetItemDTO(jElement))
             Next
         End If

@@ -2,8 +2,7 @@ Public Class BelvevanFieldChangeDTOResponse
     Inherits HttpResponseBase
     Public History As List(Of BelvevanFieldChangeDTO) = New List(Of BelvevanFieldChangeDTO)()
     Shared Function FromJson(json As String) As BelvevanFieldChangeDTOResponse
-        Dim httpResponse As New HttpResponseGeneric("historial", json, Net.HttpStatusCode.OK, 0)
-        Return New BelvevanFieldChangeDTOResponse(httpResponse)
+        Return New BelvevanFieldChangeDTOResponse(New HttpResponseGeneric("historial", json, Net.HttpStatusCode.OK, 0))
     End Function
     ''' <summary>
     ''' The payload is an array with one entry per field change. A Nothing reply, a null payload or

@@ -134,8 +134,7 @@ Public Class BoardDTO
             Dim _tarjetas = JsonObj.ReadProperty("tarjetas")
             If _tarjetas.IsNotNull Then
                 For Each item In _tarjetas.EnumerateArray
-                    Dim _TarjetaC = New Board_Fila_Columna_TarjetaC(item)
-                    Tarjetas.Add(_TarjetaC)
+                    Tarjetas.Add(New Board_Fila_Columna_TarjetaC(item))
                 Next
             End If
         End Sub

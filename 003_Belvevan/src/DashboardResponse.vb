@@ -6,8 +6,7 @@ Public Class DashboardResponse
     ''' live one.
     ''' </summary>
     Shared Function FromJson(json As String) As DashboardResponse
-        Dim httpResponse As New HttpResponseGeneric("cargarpanel", json, Net.HttpStatusCode.OK, 0)
-        Return New DashboardResponse(httpResponse)
+        Return New DashboardResponse(New HttpResponseGeneric("cargarpanel", json, Net.HttpStatusCode.OK, 0))
     End Function
     Public Sub New(obj As HttpResponseGeneric)
         MyBase.New(obj)

@@ -92,8 +92,7 @@ Public Class DynamicDocumentResponse
     End Enum
 
     Shared Function FromJson(json As String) As DynamicDocumentResponse
-        Dim httpResponse As New HttpResponseGeneric("docdinamico", json, Net.HttpStatusCode.OK, 0)
-        Return New DynamicDocumentResponse(httpResponse)
+        Return New DynamicDocumentResponse(New HttpResponseGeneric("docdinamico", json, Net.HttpStatusCode.OK, 0))
     End Function
 
     Public Sub New(Obj As HttpResponseGeneric)

@@ -8,8 +8,7 @@ Public Class FileListResponse
     Public Sub Iniciar(Obj As HttpResponseGeneric)
         If Obj.Obj_Respuesta_PN.EsNulo = False AndAlso Obj.Obj_Respuesta_PN.GetArrayLength <> 0 Then
             For Each item In Obj.Obj_Respuesta_PN.EnumerateArray
-                Dim ArchivoDTO As New BelvevanFileDTO(item)
-                Files.Add(ArchivoDTO)
+                Files.Add(New BelvevanFileDTO(item))
             Next
         End If
     End Sub

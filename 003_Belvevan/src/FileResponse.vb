@@ -5,8 +5,7 @@ Public Class FileResponse
     ''' Wraps raw JSON as an OK "archivo" reply so it is parsed like a live one.
     ''' </summary>
     Shared Function FromJson(json As String) As FileResponse
-        Dim httpResponse As New HttpResponseGeneric("archivo", json, Net.HttpStatusCode.OK, 0)
-        Return New FileResponse(httpResponse)
+        Return New FileResponse(New HttpResponseGeneric("archivo", json, Net.HttpStatusCode.OK, 0))
     End Function
     Public Sub New(Obj As HttpResponseGeneric)
         MyBase.New(Obj)

@@ -22,8 +22,7 @@ Public Class IAQueryResponse
 
     Public Shared Function FromJson(json As String) As IAQueryResponse
         ' Wraps raw JSON as a 200 reply under the "iaquery" key.
-        Dim httpRG = New HttpResponseGeneric("iaquery", json, Net.HttpStatusCode.OK, Nothing)
-        Return New IAQueryResponse(httpRG)
+        Return New IAQueryResponse(New HttpResponseGeneric("iaquery", json, Net.HttpStatusCode.OK, Nothing))
     End Function
 
 

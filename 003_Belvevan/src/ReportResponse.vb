@@ -16,8 +16,7 @@ Public Class ReportResponse
 
     Public Shared Function FromJson(json As String) As ReportResponse
         ' Wraps raw JSON as a 200 reply under the "informe" key.
-        Dim httpRG = New HttpResponseGeneric("informe", json, Net.HttpStatusCode.OK, Nothing)
-        Return New ReportResponse(httpRG)
+        Return New ReportResponse(New HttpResponseGeneric("informe", json, Net.HttpStatusCode.OK, Nothing))
     End Function
 
     Public Sub New(obj As HttpResponseGeneric)

@@ -163,8 +163,7 @@ Public Class Session_GetDetailsResponse
     ''' content.
     ''' </summary>
     Public Shared Function FromJson(json As String) As Session_GetDetailsResponse
-        Dim h As New HttpResponseGeneric("sesion", json, HttpStatusCode.OK, 0)
-        Return New Session_GetDetailsResponse(h)
+        Return New Session_GetDetailsResponse(New HttpResponseGeneric("sesion", json, HttpStatusCode.OK, 0))
     End Function
 End Class
 

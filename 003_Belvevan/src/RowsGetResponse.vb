@@ -13,8 +13,7 @@ Public Class RowsGetResponse : Inherits HttpResponseBase
     ''' successful reply.
     ''' </summary>
     Public Shared Function FromJson(json As String) As RowsGetResponse
-        Dim obj As New HttpResponseGeneric("data", json, HttpStatusCode.OK, 0)
-        Return New RowsGetResponse(obj)
+        Return New RowsGetResponse(New HttpResponseGeneric("data", json, HttpStatusCode.OK, 0))
     End Function
     ' Procesar y parsear la respuesta.
     Public Sub Iniciar(ByVal Obj As HttpResponseGeneric)
