@@ -92,7 +92,7 @@ Public Class HttpResponseGeneric
 
             SuccessNotices = Estado.ReadListSTR("avisosok")
             ErrorNotices = Estado.ReadListSTR("avisoserror")
-            Description = Estado.ReadSTR("descripcion", "").ToString
+            Description = Estado.ReadSTR("descripcion", "")
 
 
             ' For non-200 replies a non-empty description is also added to the error notices, so
