@@ -119,7 +119,7 @@ Public Class IAQueryRequestParameters
     ''' <summary>
     ''' Serializar los campos seleccionados a JSON para enviar al API.
     ''' </summary>
-    Friend Function SerializeCampos() As [String]
+    Friend Function SerializeCampos() As String
         ' An empty list gives "" rather than "[]". AddField("importe","sum","total") gives
         ' [{"campo":"importe","funcion":"sum","alias":"total"}].
         If Me.Campos.Count = 0 Then Return ""
@@ -140,18 +140,18 @@ Public Class IAQueryRequestParameters
     ''' <summary>
     ''' Serializar las condiciones WHERE a JSON para enviar al API.
     ''' </summary>
-    Friend Function SerializeWhere() As [String]
+    Friend Function SerializeWhere() As String
         Return SerializeConditions(Me.Where)
     End Function
 
     ''' <summary>
     ''' Serializar las condiciones HAVING a JSON para enviar al API.
     ''' </summary>
-    Friend Function SerializeHaving() As [String]
+    Friend Function SerializeHaving() As String
         Return SerializeConditions(Me.Having)
     End Function
 
-    Private Shared Function SerializeConditions(ByVal conditions As List(Of IAQueryCondition)) As [String]
+    Private Shared Function SerializeConditions(ByVal conditions As List(Of IAQueryCondition)) As String
         If conditions.Count = 0 Then Return ""
 
         Dim list As New List(Of Dictionary(Of String, String))()
@@ -172,7 +172,7 @@ Public Class IAQueryRequestParameters
     ''' SOLO se serializa en notación simple u objeto:
     ''' Oficial de la API.
     ''' </summary>
-    Friend Function SerializeGroupBy() As [String]
+    Friend Function SerializeGroupBy() As String
         ' There are two output shapes. If any entry has a function, every entry becomes an
         ' object, e.g. [{"campo":"fecha","funcion":"month"},{"campo":"cliente"}]. Otherwise
         ' the result is a plain string array, e.g. ["fecha","cliente"].
@@ -210,7 +210,7 @@ Public Class IAQueryRequestParameters
     ''' <summary>
     ''' Serializar ORDER BY a JSON (diccionario campo→dirección) para enviar al API.
     ''' </summary>
-    Friend Function SerializeOrderBy() As [String]
+    Friend Function SerializeOrderBy() As String
         ' Written as a single JSON object mapping field to direction, e.g. {"fecha":"desc"}.
         If Me.OrderBy.Count = 0 Then Return ""
         Return System.Text.Json.JsonSerializer.Serialize(Me.OrderBy)
