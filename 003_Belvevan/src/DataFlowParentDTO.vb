@@ -62,8 +62,7 @@ Public Class DataFlowParentDTO
     End Sub
     ''' <summary>
     ''' DataFlow is read from "destinador" and Section from "origenseccion". Each stays Nothing when
-    ''' its key is absent or null. OriginID and OriginName come from "origenid" and "origennombre",
-    ''' keys named after "origenseccion"; no reply sample here shows them yet.
+    ''' its key is absent or null. OriginID and OriginName come from "origenid" and "origennombre".
     ''' </summary>
     Public Sub New(JObject As JsonElement)
         Dim dataFlowJson = JObject.ReadProperty("destinador")
