@@ -3,10 +3,10 @@ Imports System.Net.Http.Json
 Imports System.Text.Json
 
 ''' <summary>
-''' Base for a server report whose rows are of type x. It holds the request parameters, the last
+''' Base for a server report whose rows are of type TRow. It holds the request parameters, the last
 ''' response and the parsed rows, and raises DataUpdated each time new data has been loaded.
 ''' </summary>
-Public MustInherit Class BelvevanReportBase(Of x)
+Public MustInherit Class BelvevanReportBase(Of TRow)
     Implements IBelvevanReportBase
 
     Protected Sub New()
@@ -40,7 +40,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
 
     Public iscachecompatible As Boolean
 
-    Public Rows As New List(Of x)
+    Public Rows As New List(Of TRow)
 
 
     Public Sub SetResponse(json As String)
@@ -347,7 +347,7 @@ Public MustInherit Class BelvevanReportBase(Of x)
 
     'La prop interna utiliza si o si el dic, para que las consultas al modelo sean eficientes
     Public MaxFechaIA As Date
-    Public RowsDic As New Dictionary(Of Guid, x)
+    Public RowsDic As New Dictionary(Of Guid, TRow)
 
     Public TokenChanges As Guid
 

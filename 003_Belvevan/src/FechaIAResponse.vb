@@ -30,11 +30,11 @@ Public Class FechaIAResponse
                     Dim Elems As String() = Items(i).Split("="c)
                     If Elems.Length = 2 Then
                         Dim SeccionID As Guid = Elems(0).ToGUID
-                        Dim Obj2 As String() = Elems(1).Split("#")
-                        Dim Time As DateTime? = Obj2(0).ToDateDesdeMySQLNulable_UTC
+                        Dim DateAndCount As String() = Elems(1).Split("#")
+                        Dim Time As DateTime? = DateAndCount(0).ToDateDesdeMySQLNulable_UTC
                         ' A missing or non-numeric count becomes -1. That value disables the count
                         ' test in RequiereActualizar.
-                        Dim Count As Integer = Obj2.GetM(1).INT(-1)
+                        Dim Count As Integer = DateAndCount.GetM(1).INT(-1)
                         If SeccionID <> Guid.Empty Then
                             Me.Response.TryAdd(SeccionID, Time)
                             Me.Counts.TryAdd(SeccionID, Count)
