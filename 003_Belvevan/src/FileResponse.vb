@@ -5,8 +5,7 @@ Public Class FileResponse
     ''' Wraps raw JSON as an OK "archivo" reply so it is parsed like a live one.
     ''' </summary>
     Shared Function FromJson(json As String) As FileResponse
-        Dim httpResponse As New HttpResponseGeneric("archivo", json, Net.HttpStatusCode.OK, 0)
-        Return New FileResponse(httpResponse)
+        Return New FileResponse(New HttpResponseGeneric("archivo", json, Net.HttpStatusCode.OK, 0))
     End Function
     Public Sub New(Obj As HttpResponseGeneric)
         MyBase.New(Obj)
@@ -15,10 +14,10 @@ Public Class FileResponse
 
             If JSon.EsNulo = False AndAlso JSon.GetArrayLength <> 0 Then
                 For Each item In JSon.EnumerateArray
-                    Dim JALVITORow As New BelvevanFileDTO(item)
+                    Dim fileDTO As New BelvevanFileDTO(item)
                     ' Files are keyed by Id. TryAdd keeps the first of any repeated Ids instead of
                     ' throwing.
-                    Me.Files.TryAdd(JALVITORow.Id, JALVITORow)
+                    Me.Files.TryAdd(fileDTO.Id, fileDTO)
                 Next
             End If
 
