@@ -95,8 +95,8 @@ Public Class BelvevanUserSessionDTO
         ' A missing or empty "paneles" array leaves Panels as the empty list created at
         ' declaration.
         If extensions.IsNotNull(jsonPaneles) AndAlso jsonPaneles.GetArrayLength > 0 Then
-            For Each JPasivo As JsonElement In jsonPaneles.EnumerateArray
-                Panels.Add(New BelvevanDashboardListDTO(JPasivo))
+            For Each jsonPanel As JsonElement In jsonPaneles.EnumerateArray
+                Panels.Add(New BelvevanDashboardListDTO(jsonPanel))
             Next
         End If
 

@@ -104,14 +104,14 @@ Public Class BelvevanUserWebSession
 
     Private Sub mIniciarCookie()
 
-        Dim request = HttpContext?.HttpContext?.Request?.Cookies
+        Dim requestCookies = HttpContext?.HttpContext?.Request?.Cookies
 
-        If request Is Nothing OrElse request.Count = 0 Then Return
+        If requestCookies Is Nothing OrElse requestCookies.Count = 0 Then Return
 
         ' Request cookies are copied only while the dictionary is empty. After that, the in-memory
         ' values win over the request.
         If IsEmpty(mCookies) Then
-            For Each cookie As KeyValuePair(Of String, String) In request
+            For Each cookie As KeyValuePair(Of String, String) In requestCookies
                 AddOrUpdate(mCookies, cookie.Key, cookie.Value)
             Next
         End If
@@ -230,12 +230,12 @@ Public Class BelvevanUserWebSession
                 If HttpContext.HttpContext Is Nothing Then Return Guid.Empty
                 If HttpContext.HttpContext.Request Is Nothing Then Return Guid.Empty
 
-                Dim sender As Microsoft.Extensions.Primitives.StringValues = HttpContext.HttpContext.Request.Headers.Item("dup-sesion")
+                Dim headerValues As Microsoft.Extensions.Primitives.StringValues = HttpContext.HttpContext.Request.Headers.Item("dup-sesion")
 
                 ' A missing header gives Guid.Empty, and only the first header value is parsed.
-                If sender.Count = 0 Then Return Guid.Empty
+                If headerValues.Count = 0 Then Return Guid.Empty
 
-                Return ToGUID(sender.Item(0))
+                Return ToGUID(headerValues.Item(0))
 
             Catch
                 Return Guid.Empty

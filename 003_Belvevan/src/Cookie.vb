@@ -62,8 +62,8 @@ Public Class Cookie
     End Function
 
     Private Async Function SetCookie(value As String) As Task
-        Dim cookieBase64 As String = System.Text.Json.JsonSerializer.Serialize(value)
-        Await _jsRuntime.InvokeVoidAsync("eval", $"document.cookie = {cookieBase64}")
+        Dim cookieJson As String = System.Text.Json.JsonSerializer.Serialize(value)
+        Await _jsRuntime.InvokeVoidAsync("eval", $"document.cookie = {cookieJson}")
     End Function
 
     Private Async Function GetCookie() As Task(Of String)

@@ -39,11 +39,11 @@ Public MustInherit Class FormBase
     Private inisha1 As String
     Public Async Function Save(Session As IUserSession) As Task(Of WriteOperation)
         Dim _resultWriteOperation As New WriteOperation
-        Dim dd = _ToDic()
+        Dim values = _ToDic()
         ' An empty dictionary is never hashed, so it always goes through _Save.
-        If dd.IsEmpty = False Then
-            Dim s1 = String.Join("", dd.Values).ToSHA1
-            If s1 = inisha1 Then
+        If values.IsEmpty = False Then
+            Dim valuesSha1 = String.Join("", values.Values).ToSHA1
+            If valuesSha1 = inisha1 Then
                 setSuccessfulState("")
                 Return Me
             End If
@@ -54,16 +54,16 @@ Public MustInherit Class FormBase
     End Function
 
     Public Async Function Iniciar_Async() As Task(Of Tuple(Of Boolean, String))
-        Dim dic = Await _iniAsync()
+        Dim result = Await _iniAsync()
         ' A null result counts as success; only an explicit False sets the error state.
-        If dic IsNot Nothing AndAlso dic.Item1 = False Then
-            setErrorState(dic.Item2)
+        If result IsNot Nothing AndAlso result.Item1 = False Then
+            setErrorState(result.Item2)
         Else
-            Dim dd = _ToDic()
-            If Not dd.IsEmpty Then inisha1 = String.Join("", dd.Values).ToSHA1
+            Dim values = _ToDic()
+            If Not values.IsEmpty Then inisha1 = String.Join("", values.Values).ToSHA1
             setInitializedState("Form ini")
         End If
-        Return dic
+        Return result
     End Function
     Protected MustOverride Function _Save(Session As IUserSession) As Task
     Public MustOverride Function _GetValidationError() As String

@@ -12,16 +12,16 @@ Public Class FormResponse
     ''' still sees the notice.
     ''' </summary>
     Public Shared Function FromJson(httpResponse As HttpResponseGeneric, timezone As String) As VirtualFormDTO
-        Dim xo = New FormResponse(httpResponse, timezone)
-        If xo.WindowsForms IsNot Nothing Then xo.WindowsForms.Aviso = xo.Aviso
-        Return xo.WindowsForms
+        Dim response = New FormResponse(httpResponse, timezone)
+        If response.WindowsForms IsNot Nothing Then response.WindowsForms.Aviso = response.Aviso
+        Return response.WindowsForms
     End Function
 
     Public Shared Function FromJson(json As String, timezone As String) As VirtualFormDTO
         Dim httpRG = New HttpResponseGeneric("formulario", json, Net.HttpStatusCode.OK, Nothing)
-        Dim xo = New FormResponse(httpRG, timezone)
-        If xo.WindowsForms IsNot Nothing Then xo.WindowsForms.Aviso = xo.Aviso
-        Return xo.WindowsForms
+        Dim response = New FormResponse(httpRG, timezone)
+        If response.WindowsForms IsNot Nothing Then response.WindowsForms.Aviso = response.Aviso
+        Return response.WindowsForms
     End Function
 
     Public Sub Iniciar(Obj As Belvevan.HttpResponseGeneric, timezone As String)

@@ -288,8 +288,8 @@ Public Module FormatHelpers
             returnValue = days
             Const UNIT_DAY As String = "día"
             Const UNIT_DAYS As String = "días"
-            Dim absMinutes = Math.Abs(days)
-            returnSymbol = If(absMinutes = 1, UNIT_DAY, UNIT_DAYS)
+            Dim absDays = Math.Abs(days)
+            returnSymbol = If(absDays = 1, UNIT_DAY, UNIT_DAYS)
 
             Dim decimals As Integer = If(useDecimals, 2, 0)
 
@@ -324,8 +324,8 @@ Public Module FormatHelpers
             returnValue = months
             Const UNIT_MONTH As String = "mes"
             Const UNIT_MONTHS As String = "meses"
-            Dim absMinutes = Math.Abs(months)
-            returnSymbol = If(absMinutes = 1, UNIT_MONTH, UNIT_MONTHS)
+            Dim absMonths = Math.Abs(months)
+            returnSymbol = If(absMonths = 1, UNIT_MONTH, UNIT_MONTHS)
 
             Dim decimals As Integer = If(useDecimals, 2, 0)
 

@@ -1521,9 +1521,9 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
         For Each item In Formulariosx.EnumerateArray
             Dim isL As Boolean = item.ReadBool("eslista")
             If isL Then
-                Dim x As New FormDetail(item, TimeZone, Me)
+                Dim listForm As New FormDetail(item, TimeZone, Me)
                 ' Add throws ArgumentException when two list forms share a token.
-                Me.ListForms.Add(x.Token, x)
+                Me.ListForms.Add(listForm.Token, listForm)
             End If
         Next
         For Each item In Formulariosx.EnumerateArray
@@ -1630,40 +1630,40 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
         ' The raw Value only enters through Value_Bool, and the main form's RowID is not included.
         ' String.GetHashCode is randomized per process in .NET, so results are only comparable
         ' within one run.
-        Dim array As New List(Of Integer)
+        Dim hashes As New List(Of Integer)
 
         'estructura
-        array.Add(Me.ListForms.Count)
+        hashes.Add(Me.ListForms.Count)
         For Each item In Me.ListForms.Values
-            array.Add(item.RowID.GetHashCode)
+            hashes.Add(item.RowID.GetHashCode)
             For Each page In item.Tabs
                 For Each ctrl In page.Controls
-                    array.Add(ctrl.Title.GetHashCode)
-                    array.Add(ctrl.PreviewIMG.GetHashCode)
-                    array.Add(ctrl.Value_Bool.GetHashCode)
+                    hashes.Add(ctrl.Title.GetHashCode)
+                    hashes.Add(ctrl.PreviewIMG.GetHashCode)
+                    hashes.Add(ctrl.Value_Bool.GetHashCode)
                 Next
             Next
         Next
         For Each page In Me.MainForm.Tabs
             For Each ctrl In page.Controls
-                array.Add(ctrl.Title.GetHashCode)
-                array.Add(ctrl.PreviewIMG.GetHashCode)
-                array.Add(ctrl.Value_Bool.GetHashCode)
+                hashes.Add(ctrl.Title.GetHashCode)
+                hashes.Add(ctrl.PreviewIMG.GetHashCode)
+                hashes.Add(ctrl.Value_Bool.GetHashCode)
             Next
         Next
 
         If Me.DataFlowChilds.IsNotEmpty Then
             For Each item In DataFlowChilds
-                array.Add(item.Status.GetHashCode())
-                array.Add(item.RelationCountCount.GetHashCode())
-                array.Add(item.ExternalAmount.GetHashCode())
+                hashes.Add(item.Status.GetHashCode())
+                hashes.Add(item.RelationCountCount.GetHashCode())
+                hashes.Add(item.ExternalAmount.GetHashCode())
             Next
         End If
 
 
         ' Joining the numbers into one string makes the result depend on their order as well as
         ' their values.
-        Return String.Join(",", array).GetHashCode()
+        Return String.Join(",", hashes).GetHashCode()
     End Function
     Public Function HasChanged() As Boolean
         ' A main or list form whose RowID is not a GUID is reported as changed at once, before any
