@@ -15,7 +15,7 @@ Public Class BelvevanUserWebSession
     Public Shared Instancias As New List(Of BelvevanUserWebSession)
 
     Public BelvevanClient As BelvevanClientC
-    Private HttpContext As Microsoft.AspNetCore.Http.IHttpContextAccessor
+    Private _httpContextAccessor As Microsoft.AspNetCore.Http.IHttpContextAccessor
     Private CookieService As ICookie
 
     Public Function GetContext() As BelvevanUserWebSessionContext
@@ -104,7 +104,7 @@ Public Class BelvevanUserWebSession
 
     Private Sub mIniciarCookie()
 
-        Dim requestCookies = HttpContext?.HttpContext?.Request?.Cookies
+        Dim requestCookies = _httpContextAccessor?.HttpContext?.Request?.Cookies
 
         If requestCookies Is Nothing OrElse requestCookies.Count = 0 Then Return
 
@@ -187,10 +187,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_UserIP As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Connection Is Nothing Then Return ""
-                Return GetUserIP(HttpContext.HttpContext)
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Connection Is Nothing Then Return ""
+                Return GetUserIP(_httpContextAccessor.HttpContext)
             Catch
                 Return ""
             End Try
@@ -200,10 +200,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_UserAgent As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Request Is Nothing Then Return ""
-                Return HttpContext.HttpContext.Request.Headers.Item("User-Agent")
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return ""
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("User-Agent")
             Catch
                 Return ""
             End Try
@@ -213,10 +213,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_Referer As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Request Is Nothing Then Return ""
-                Return HttpContext.HttpContext.Request.Headers.Item("Referer")
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return ""
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("Referer")
             Catch
                 Return ""
             End Try
@@ -226,11 +226,11 @@ Public Class BelvevanUserWebSession
     Private ReadOnly Property Request_Header_SesionBelvevanTerminalID As Guid
         Get
             Try
-                If HttpContext Is Nothing Then Return Guid.Empty
-                If HttpContext.HttpContext Is Nothing Then Return Guid.Empty
-                If HttpContext.HttpContext.Request Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor.HttpContext Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return Guid.Empty
 
-                Dim headerValues As Microsoft.Extensions.Primitives.StringValues = HttpContext.HttpContext.Request.Headers.Item("dup-sesion")
+                Dim headerValues As Microsoft.Extensions.Primitives.StringValues = _httpContextAccessor.HttpContext.Request.Headers.Item("dup-sesion")
 
                 ' A missing header gives Guid.Empty, and only the first header value is parsed.
                 If headerValues.Count = 0 Then Return Guid.Empty
@@ -252,11 +252,11 @@ Public Class BelvevanUserWebSession
     Private ReadOnly Property Request_Header_EjecutandoDesdeTerminal_SkinOscuro As Boolean
         Get
             Try
-                If HttpContext Is Nothing Then Return False
-                If HttpContext.HttpContext Is Nothing Then Return False
-                If HttpContext.HttpContext.Request Is Nothing Then Return False
+                If _httpContextAccessor Is Nothing Then Return False
+                If _httpContextAccessor.HttpContext Is Nothing Then Return False
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return False
                 ' Only the exact value "b" selects the dark skin.
-                Return HttpContext.HttpContext.Request.Headers.Item("dup-sk") = "b"
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("dup-sk") = "b"
             Catch
             End Try
             Return False
@@ -342,7 +342,7 @@ Public Class BelvevanUserWebSession
         End Get
     End Property
 
-    Private ReadOnly Property UserId1 As Guid Implements IUserSession.UserId
+    Private ReadOnly Property IUserId As Guid Implements IUserSession.UserId
         Get
             Return UserId
         End Get
@@ -360,7 +360,7 @@ Public Class BelvevanUserWebSession
         End Get
     End Property
 
-    Private ReadOnly Property UserTorbetecID1 As Guid Implements IUserSession.TorbetecID
+    Private ReadOnly Property ITorbetecID As Guid Implements IUserSession.TorbetecID
         Get
             ' Nothing converts to Guid.Empty for this return type.
             If Session Is Nothing Then Return Nothing
@@ -401,10 +401,10 @@ Public Class BelvevanUserWebSession
     Public Sub New(belvevanClient As BelvevanClientC, cookie As ICookie, httpContext As IHttpContextAccessor)
         Me.BelvevanClient = belvevanClient
         Me.CookieService = cookie
-        Me.HttpContext = httpContext
+        Me._httpContextAccessor = httpContext
 
         ' The fields must be assigned before this call, because the cache lookup reads cookies and
-        ' headers through HttpContext and BelvevanClient.
+        ' headers through _httpContextAccessor and BelvevanClient.
         UpdateFromCache("")
 
         SyncLock Instancias
