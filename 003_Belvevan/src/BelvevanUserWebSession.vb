@@ -493,8 +493,6 @@ Public Class BelvevanUserWebSession
     Public Async Function UpdateSessionAsync(Optional useCache As Boolean = True) As Task
         Using Logs.BeginMeasure("UpdateSessionAsync")
             Log.Information("Actualizando datos")
-            Dim sw As New Stopwatch
-            sw.Restart()
 
             ' When disconnected or without an id cookie, Session is left untouched but
             ' SessionChanged is still raised.
@@ -534,7 +532,7 @@ Public Class BelvevanUserWebSession
     Public Async Function ActualizarCookiesNavegador() As Task
         Try
             If mCookiesCambiadas IsNot Nothing Then
-                Dim cambiadas As List(Of String) = mCookiesCambiadas
+                Dim cambiadas As List(Of String)
                 ' The list is copied and replaced under the same lock as the setter, so the loop
                 ' does not iterate a list being added to and no key set meanwhile is lost.
                 SyncLock Me

@@ -38,7 +38,6 @@ Public MustInherit Class FormBase
     ''' </summary>
     Private inisha1 As String
     Public Async Function Save(Session As IUserSession) As Task(Of WriteOperation)
-        Dim _resultWriteOperation As New WriteOperation
         Dim values = _ToDic()
         ' An empty dictionary is never hashed, so it always goes through _Save.
         If values.IsEmpty = False Then

@@ -184,7 +184,6 @@ Public Class VirtualFormDTO
             Dim DicControles As New List(Of Control)
             If controlesx.GetArrayLength > 0 Then
                 For Each ctrl In controlesx.EnumerateArray
-                    Dim ctrlToken As String = ctrl.ReadSTR("token", "")
                     DicControles.Add(New Control(ctrl, Me.ParentForm))
                 Next
             End If
