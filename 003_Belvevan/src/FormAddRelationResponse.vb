@@ -11,8 +11,7 @@ Public Class FormAddRelationResponse
     Public Shared Function FromJson(json As String, timezone As String) As FormAddRelationResponse
         ' Wraps raw JSON as a 200 reply under the "formulario" key, so it goes through the
         ' same constructor as a live response.
-        Dim httpRG = New HttpResponseGeneric("formulario", json, Net.HttpStatusCode.OK, Nothing)
-        Return New FormAddRelationResponse(httpRG)
+        Return New FormAddRelationResponse(New HttpResponseGeneric("formulario", json, Net.HttpStatusCode.OK, Nothing))
     End Function
 
     Public Shared Function FromJson(httpResponse As HttpResponseGeneric) As FormAddRelationResponse

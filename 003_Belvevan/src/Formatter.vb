@@ -145,8 +145,7 @@ Public Class Formatter
     ''' </summary>
     Public Shared Function FormateadorTamañoMegaBytes2(TamanoMB As Decimal) As String
         If TamanoMB < 1024 Then
-            Dim simbolo As String = "MB"
-            Return TamanoMB.RoundMoney(2) & " " & simbolo
+            Return TamanoMB.RoundMoney(2) & " MB"
         End If
 
         Return FormateadorTamañoGigaBytes(TamanoMB / 1024)

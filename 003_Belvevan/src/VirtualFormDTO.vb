@@ -1518,20 +1518,18 @@ Me.ParentVirtualForm, Me.RowID, Me.PrintDynamicDocumentoList)
         ' lookups would run before the entries exist.
         Dim Formulariosx = JObject.ReadProperty("formularios")
         For Each item In Formulariosx.EnumerateArray
-            Dim isL As Boolean = item.ReadBool("eslista")
-            If isL Then
+            If item.ReadBool("eslista") Then
                 Dim listForm As New FormDetail(item, TimeZone, Me)
                 ' Add throws ArgumentException when two list forms share a token.
                 Me.ListForms.Add(listForm.Token, listForm)
             End If
         Next
         For Each item In Formulariosx.EnumerateArray
-            Dim isL As Boolean = item.ReadBool("eslista")
             ' Only the first entry with eslista false becomes MainForm, and later non-list entries
             ' are skipped. If there is none, MainForm stays Nothing, and RowExists,
             ' GetAllValuesSync, CompareEsDiferente and the other members that read it throw
             ' NullReferenceException.
-            If Not isL Then Me.MainForm = New FormDetail(item, TimeZone, Me) : Exit For
+            If Not item.ReadBool("eslista") Then Me.MainForm = New FormDetail(item, TimeZone, Me) : Exit For
         Next
     End Sub
     ''' <summary>

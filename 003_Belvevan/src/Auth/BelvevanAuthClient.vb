@@ -42,9 +42,7 @@ Public NotInheritable Class BelvevanAuthClient
             End If
 
             Dim authJson = Await requestResponse.Content.ReadAsStringAsync()
-            Dim authResponse = System.Text.Json.JsonSerializer.Deserialize(Of AuthResponse)(authJson)
-
-            Return If(IsNotNull(authResponse), authResponse, Nothing)
+            Return System.Text.Json.JsonSerializer.Deserialize(Of AuthResponse)(authJson)
         Catch ex As Exception
             Logs.Error(ex, "BelvevanAuthClient.LoginAsync failed for {Email}", email)
             Return Nothing
