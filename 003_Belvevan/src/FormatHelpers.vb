@@ -737,7 +737,7 @@ Public Module FormatHelpers
     ''' DateTime.MinValue.
     ''' </summary>
     Friend Function TryParseDateTime(input As String, ByRef result As Date) As Boolean
-        ' 1. Patrones admitidos
+        ' Patrones admitidos
         Dim patterns As String() = {
         "yyyy-MM-dd HH:mm:ss",
         "yyyy-MM-dd HH:mm",
@@ -758,7 +758,6 @@ Public Module FormatHelpers
             DateTimeStyles.AllowInnerWhite Or
             DateTimeStyles.AssumeLocal
 
-        ' 2. Llamada con firma correcta
         Return DateTime.TryParseExact(
             input,
             patterns,
