@@ -15,7 +15,7 @@ Public Class BelvevanUserWebSession
     Public Shared Instancias As New List(Of BelvevanUserWebSession)
 
     Public BelvevanClient As BelvevanClientC
-    Private HttpContext As Microsoft.AspNetCore.Http.IHttpContextAccessor
+    Private _httpContextAccessor As Microsoft.AspNetCore.Http.IHttpContextAccessor
     Private CookieService As ICookie
 
     Public Function GetContext() As BelvevanUserWebSessionContext
@@ -104,14 +104,14 @@ Public Class BelvevanUserWebSession
 
     Private Sub mIniciarCookie()
 
-        Dim request = HttpContext?.HttpContext?.Request?.Cookies
+        Dim requestCookies = _httpContextAccessor?.HttpContext?.Request?.Cookies
 
-        If request Is Nothing OrElse request.Count = 0 Then Return
+        If requestCookies Is Nothing OrElse requestCookies.Count = 0 Then Return
 
         ' Request cookies are copied only while the dictionary is empty. After that, the in-memory
         ' values win over the request.
         If IsEmpty(mCookies) Then
-            For Each cookie As KeyValuePair(Of String, String) In request
+            For Each cookie As KeyValuePair(Of String, String) In requestCookies
                 AddOrUpdate(mCookies, cookie.Key, cookie.Value)
             Next
         End If
@@ -187,10 +187,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_UserIP As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Connection Is Nothing Then Return ""
-                Return GetUserIP(HttpContext.HttpContext)
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Connection Is Nothing Then Return ""
+                Return GetUserIP(_httpContextAccessor.HttpContext)
             Catch
                 Return ""
             End Try
@@ -200,10 +200,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_UserAgent As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Request Is Nothing Then Return ""
-                Return HttpContext.HttpContext.Request.Headers.Item("User-Agent")
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return ""
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("User-Agent")
             Catch
                 Return ""
             End Try
@@ -213,10 +213,10 @@ Public Class BelvevanUserWebSession
     Public ReadOnly Property Request_Referer As String
         Get
             Try
-                If HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext Is Nothing Then Return ""
-                If HttpContext.HttpContext.Request Is Nothing Then Return ""
-                Return HttpContext.HttpContext.Request.Headers.Item("Referer")
+                If _httpContextAccessor Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext Is Nothing Then Return ""
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return ""
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("Referer")
             Catch
                 Return ""
             End Try
@@ -226,16 +226,16 @@ Public Class BelvevanUserWebSession
     Private ReadOnly Property Request_Header_SesionBelvevanTerminalID As Guid
         Get
             Try
-                If HttpContext Is Nothing Then Return Guid.Empty
-                If HttpContext.HttpContext Is Nothing Then Return Guid.Empty
-                If HttpContext.HttpContext.Request Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor.HttpContext Is Nothing Then Return Guid.Empty
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return Guid.Empty
 
-                Dim sender As Microsoft.Extensions.Primitives.StringValues = HttpContext.HttpContext.Request.Headers.Item("dup-sesion")
+                Dim headerValues As Microsoft.Extensions.Primitives.StringValues = _httpContextAccessor.HttpContext.Request.Headers.Item("dup-sesion")
 
                 ' A missing header gives Guid.Empty, and only the first header value is parsed.
-                If sender.Count = 0 Then Return Guid.Empty
+                If headerValues.Count = 0 Then Return Guid.Empty
 
-                Return ToGUID(sender.Item(0))
+                Return ToGUID(headerValues.Item(0))
 
             Catch
                 Return Guid.Empty
@@ -252,11 +252,11 @@ Public Class BelvevanUserWebSession
     Private ReadOnly Property Request_Header_EjecutandoDesdeTerminal_SkinOscuro As Boolean
         Get
             Try
-                If HttpContext Is Nothing Then Return False
-                If HttpContext.HttpContext Is Nothing Then Return False
-                If HttpContext.HttpContext.Request Is Nothing Then Return False
+                If _httpContextAccessor Is Nothing Then Return False
+                If _httpContextAccessor.HttpContext Is Nothing Then Return False
+                If _httpContextAccessor.HttpContext.Request Is Nothing Then Return False
                 ' Only the exact value "b" selects the dark skin.
-                Return HttpContext.HttpContext.Request.Headers.Item("dup-sk") = "b"
+                Return _httpContextAccessor.HttpContext.Request.Headers.Item("dup-sk") = "b"
             Catch
             End Try
             Return False
@@ -342,7 +342,7 @@ Public Class BelvevanUserWebSession
         End Get
     End Property
 
-    Private ReadOnly Property UserId1 As Guid Implements IUserSession.UserId
+    Private ReadOnly Property IUserId As Guid Implements IUserSession.UserId
         Get
             Return UserId
         End Get
@@ -360,7 +360,7 @@ Public Class BelvevanUserWebSession
         End Get
     End Property
 
-    Private ReadOnly Property UserTorbetecID1 As Guid Implements IUserSession.TorbetecID
+    Private ReadOnly Property ITorbetecID As Guid Implements IUserSession.TorbetecID
         Get
             ' Nothing converts to Guid.Empty for this return type.
             If Session Is Nothing Then Return Nothing
@@ -401,10 +401,10 @@ Public Class BelvevanUserWebSession
     Public Sub New(belvevanClient As BelvevanClientC, cookie As ICookie, httpContext As IHttpContextAccessor)
         Me.BelvevanClient = belvevanClient
         Me.CookieService = cookie
-        Me.HttpContext = httpContext
+        Me._httpContextAccessor = httpContext
 
         ' The fields must be assigned before this call, because the cache lookup reads cookies and
-        ' headers through HttpContext and BelvevanClient.
+        ' headers through _httpContextAccessor and BelvevanClient.
         UpdateFromCache("")
 
         SyncLock Instancias
@@ -493,8 +493,6 @@ Public Class BelvevanUserWebSession
     Public Async Function UpdateSessionAsync(Optional useCache As Boolean = True) As Task
         Using Logs.BeginMeasure("UpdateSessionAsync")
             Log.Information("Actualizando datos")
-            Dim sw As New Stopwatch
-            sw.Restart()
 
             ' When disconnected or without an id cookie, Session is left untouched but
             ' SessionChanged is still raised.
@@ -534,7 +532,7 @@ Public Class BelvevanUserWebSession
     Public Async Function ActualizarCookiesNavegador() As Task
         Try
             If mCookiesCambiadas IsNot Nothing Then
-                Dim cambiadas As List(Of String) = mCookiesCambiadas
+                Dim cambiadas As List(Of String)
                 ' The list is copied and replaced under the same lock as the setter, so the loop
                 ' does not iterate a list being added to and no key set meanwhile is lost.
                 SyncLock Me
