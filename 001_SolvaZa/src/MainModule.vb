@@ -3,7 +3,6 @@ Imports System.Net.Http
 Imports System.Text.Json
 Imports Belvevan
 Imports Microsoft.Win32
-Imports Polly
 Imports Serilog
 Imports Serilog.Events
 

@@ -80,7 +80,7 @@ Public Class FilterCondition
         ' quoted with single quotes doubled: O'Brien renders as 'O''Brien'. A null Value renders
         ' as NULL.
         If TypeOf Value Is String Then
-            Resultado = $"{Field} {Operation} '{Value.Replace("'", "''")}'"
+            Resultado = $"{Field} {Operation} '{Value.ToString.Replace("'", "''")}'"
         ElseIf Value Is Nothing Then
             Resultado = $"{Field} {Operation} NULL"
         Else
